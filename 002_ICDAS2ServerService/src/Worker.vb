@@ -20,7 +20,6 @@ Public Class Worker
     ''' Worker.
     ''' </summary>
     Dim i, j As Integer
-    Dim clsOpenconnection As New clsConnection
     Dim conn As OleDb.OleDbConnection
     ''' <summary>
     ''' connTemp is one field shared by every method of this Worker. Each method that opens a
@@ -1299,7 +1298,7 @@ Public Class Worker
         While True
             m_thMain = Thread.CurrentThread
             Try
-                Dim blnSqlCheck As Boolean = clsOpenconnection.OpenDBConnection()
+                Dim blnSqlCheck As Boolean = ConnectDatbase()
                 If blnSqlCheck = True Then
                     ' Runs every 60 seconds. The batch file is started on every check that returns
                     ' True, not only when the result changes.

@@ -1,7 +1,7 @@
 Module modMain
 
     ''' <summary>
-    ''' Test only: opens and closes one connection; any error jumps to ErrLine and returns False.
+    ''' Opens and closes one connection; any error jumps to ErrLine and returns False.
     ''' </summary>
     Function ConnectDatbase() As Boolean
         On Error GoTo ErrLine

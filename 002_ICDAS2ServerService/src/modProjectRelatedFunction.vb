@@ -44,7 +44,7 @@ Module modProjectRelatedFunction
     Function roundDown(ByVal dblValue As Double) As Double
         Dim intPos As Long
         Try
-            intPos = InStr(1, dblValue, ".")
+            intPos = InStr(1, CStr(dblValue), ".")
 
             If intPos > 0 Then
                 roundDown = CDbl(Left(dblValue, intPos))
@@ -62,7 +62,7 @@ Module modProjectRelatedFunction
     Function roundUp(ByVal dblValue As Double) As Double
         Dim intPos As Long
         Try
-            intPos = InStr(1, dblValue, ".")
+            intPos = InStr(1, CStr(dblValue), ".")
 
             If intPos > 0 Then
                 roundUp = CDbl(Left(dblValue, intPos)) + 1

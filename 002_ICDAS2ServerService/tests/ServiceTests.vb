@@ -1,0 +1,127 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Windows.Forms
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The start, the database check and the heartbeat, against the test database.
+''' </summary>
+Public Class ServiceTests
+
+    ''' <summary>
+    ''' Service1 started as the service host starts it.
+    ''' </summary>
+    Private Class HostedService
+        Inherits Service1
+
+        Public Sub Start()
+            OnStart(New String() {})
+        End Sub
+
+        Public Sub StopWorkers()
+            For Each objThread As Thread In m_ThreadList
+                objThread.Abort()
+            Next
+        End Sub
+    End Class
+
+    Private Shared Function ServiceStep(ByVal intId As Integer) As String
+        Return GetDATATableField("SELECT ServiceStepValue FROM ServiceStatus WHERE ServiceStatusId=" & intId, "ServiceStepValue", "")
+    End Function
+
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim dtmEnd As DateTime = Now.AddSeconds(15)
+        While Not condition() AndAlso Now < dtmEnd
+            Thread.Sleep(200)
+        End While
+        Return condition()
+    End Function
+
+    <Fact>
+    Public Sub OnStartStartsTheWorkersAndRecordsWhetherEmailAndSmsAreEnabled()
+        UpdateTableQuery("UPDATE ApplicationSetup SET AutoEmail='Y', AutoSMS='N'")
+        Dim objService As New HostedService
+        Try
+            objService.Start()
+            ' Heartbeat, MKT daily, monthly and weekly, moving MKT, General and three e-mail workers.
+            Assert.Equal(9, objService.m_ThreadList.Count)
+            Assert.All(objService.m_ThreadList.Cast(Of Thread), Sub(objThread) Assert.True(objThread.IsAlive))
+            Assert.Equal("EMAIL SYSTEM IS ENABLED", ServiceStep(6))
+            Assert.Equal("SMS SYSTEM IS DISABLED", ServiceStep(7))
+        Finally
+            objService.StopWorkers()
+        End Try
+
+        UpdateTableQuery("UPDATE ApplicationSetup SET AutoEmail='N', AutoSMS='Y'")
+        objService = New HostedService
+        Try
+            objService.Start()
+            ' The six workers and the two SMS workers.
+            Assert.Equal(8, objService.m_ThreadList.Count)
+            Assert.Equal("EMAIL SYSTEM IS DISABLED", ServiceStep(6))
+            Assert.Equal("SMS SYSTEM IS ENABLED", ServiceStep(7))
+        Finally
+            objService.StopWorkers()
+            UpdateTableQuery("UPDATE ApplicationSetup SET AutoEmail='N', AutoSMS='N'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnStartWithoutTheDatabaseRunsOnlyTheConnectionCheck()
+        UpdateServiceTableQuery(1, "")
+        UpdateServiceTableQuery(6, "")
+        Dim strConnectionStringUp As String = strConnectionString
+        strConnectionString = strConnectionString.Replace("Data Source=localhost", "Data Source=localhost,1")
+        Dim objService As New HostedService
+        Try
+            objService.Start()
+            Assert.Equal(1, objService.m_ThreadList.Count)
+            Assert.True(CType(objService.m_ThreadList(0), Thread).IsAlive)
+        Finally
+            objService.StopWorkers()
+            strConnectionString = strConnectionStringUp
+        End Try
+        Assert.Equal("", ServiceStep(1))
+        Assert.Equal("", ServiceStep(6))
+    End Sub
+
+    <Fact>
+    Public Sub CheckDatabaseConnectionStartsTheRestartBatchFileOnceTheDatabaseAnswers()
+        Dim strBatch As String = Application.StartupPath + "/ICDAS2.1 Server Service.bat"
+        Dim strMarker As String = Path.Combine(Application.StartupPath, "restarted")
+        File.Delete(strMarker)
+        File.WriteAllText(strBatch, "#!/bin/sh" & vbLf & "touch '" & strMarker & "'" & vbLf)
+        Process.Start("chmod", "+x """ & strBatch & """").WaitForExit()
+        Dim objThread As New Thread(AddressOf New Worker(0).CheckDatabaseConnection) With {.IsBackground = True}
+        Try
+            objThread.Start()
+            Assert.True(WaitFor(Function() File.Exists(strMarker)))
+        Finally
+            objThread.Abort()
+            File.Delete(strBatch)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnePassOfTheHeartbeatRecordsTheServiceAsPolled()
+        UpdateTableQuery("UPDATE ApplicationSetup SET CommunicationStatus=0, ApplicationStatus=NULL")
+        UpdateServiceTableQuery(1, "")
+        Dim objThread As New Thread(AddressOf New Worker(0).UpdateCommunicationStatus) With {.IsBackground = True}
+        Try
+            objThread.Start()
+            Assert.True(WaitFor(Function() ServiceStep(1) <> ""))
+        Finally
+            objThread.Abort()
+        End Try
+        Dim strPoll As String = ServiceStep(1)
+        Assert.StartsWith("SERVICE LAST POLL AT ", strPoll)
+        Dim dtmPoll As DateTime = DateTime.ParseExact(strPoll.Substring(21), "yyyy-MMM-dd HH:mm:ss", Nothing)
+        Assert.InRange(dtmPoll, Now.AddSeconds(-20), Now)
+        Assert.Equal("1", GetDATATableField("SELECT CommunicationStatus FROM ApplicationSetup", "CommunicationStatus", ""))
+        Dim dtmStatus As DateTime = CDate(GetDATATableField("SELECT ApplicationStatus FROM ApplicationSetup", "ApplicationStatus", ""))
+        Assert.InRange(dtmStatus, Now.AddSeconds(-20), Now)
+    End Sub
+
+End Class
