@@ -11,8 +11,8 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbCommand
         Implements IDisposable
 
-        Public Property CommandText As String
-        Public Property Connection As OleDbConnection
+        Friend Property CommandText As String
+        Friend Property Connection As OleDbConnection
         Public Property CommandType As CommandType = CommandType.Text
         Public Property CommandTimeout As Integer = 30
         Public Property Transaction As OleDbTransaction
