@@ -11,7 +11,6 @@ Namespace Global.System.Data.OleDb
 
         Friend Inner As NpgsqlConnection
         Friend NpgsqlConnectionString As String
-        Private m_ConnectionString As String
 
         Public Sub New()
         End Sub
@@ -25,12 +24,8 @@ Namespace Global.System.Data.OleDb
         ''' Npgsql's Host, Port, Database, Username and Password; pooling is off because some
         ''' callers never close their connection.
         ''' </summary>
-        Public Property ConnectionString As String
-            Get
-                Return m_ConnectionString
-            End Get
+        Public WriteOnly Property ConnectionString As String
             Set(ByVal value As String)
-                m_ConnectionString = value
                 Dim source As New DbConnectionStringBuilder With {.ConnectionString = value}
                 Dim target As New NpgsqlConnectionStringBuilder With {.Pooling = False}
                 Dim server As String = Setting(source, "Data Source")
