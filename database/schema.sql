@@ -102,6 +102,21 @@ CREATE TABLE EquipmentMaster (
     EquipmentLastMKTDateTime timestamp
 );
 
+-- Each equipment logs into its own table EquipmentMasterLog_<EquipmentMasterId>, created with it.
+CREATE FUNCTION EquipmentMaster_CreateLogTable() RETURNS trigger
+LANGUAGE plpgsql AS $$
+BEGIN
+    EXECUTE format('CREATE TABLE IF NOT EXISTS %I (
+        LogDateTime timestamp NOT NULL,
+        EquipmentMasterParameterId integer NOT NULL,
+        ParameterValue numeric NOT NULL,
+        ReviewStatus integer NOT NULL DEFAULT 0)', 'equipmentmasterlog_' || NEW.EquipmentMasterId);
+    RETURN NEW;
+END $$;
+
+CREATE TRIGGER EquipmentMaster_LogTable AFTER INSERT ON EquipmentMaster
+FOR EACH ROW EXECUTE FUNCTION EquipmentMaster_CreateLogTable();
+
 CREATE TABLE EquipmentMasterParameter (
     EquipmentMasterParameterId serial PRIMARY KEY,
     EquipmentMasterId integer NOT NULL REFERENCES EquipmentMaster,
@@ -164,3 +179,122 @@ LANGUAGE sql AS $$
     SELECT CASE WHEN a.BackupTime + interval '1 day' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
            a.BackupLocalPath, a.BackupRemotePath
     FROM ApplicationSetup a $$;
+
+-- MKT = 10000 / (-ln(mean(exp(-10000 / (T + 273.15))))) - 273.15 over the temperature values of
+-- one equipment; MKTType is D (day), W (week, from Monday) or M (month).
+CREATE TABLE EquipmentMasterMKT (
+    EquipmentMasterId integer NOT NULL REFERENCES EquipmentMaster,
+    MKTType varchar(1) NOT NULL,
+    StartDate timestamp NOT NULL,
+    EndDate timestamp NOT NULL,
+    MKTValue numeric(10, 2) NOT NULL,
+    PRIMARY KEY (EquipmentMasterId, MKTType, StartDate)
+);
+
+-- The moving MKT of the hour from each log time.
+CREATE TABLE EquipmentMasterMovingMKT (
+    EquipmentMasterId integer NOT NULL REFERENCES EquipmentMaster,
+    FromDate timestamp NOT NULL,
+    ToDate timestamp NOT NULL,
+    MKTValue numeric(10, 2) NOT NULL,
+    PRIMARY KEY (EquipmentMasterId, FromDate)
+);
+
+CREATE FUNCTION ApplicationSetup_MKTTime()
+RETURNS TABLE (MKTTimeDailyDiff integer, MKTTimeWeeklyDiff integer, MKTTimeMonthlyDiff integer,
+               MKTTimeDaily timestamp, MKTTimeWeekly timestamp, MKTTimeMonthly timestamp)
+LANGUAGE sql AS $$
+    SELECT CASE WHEN a.MKTTimeDaily + interval '1 day' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           CASE WHEN a.MKTTimeWeekly + interval '7 days' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           CASE WHEN a.MKTTimeMonthly + interval '1 month' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           a.MKTTimeDaily, a.MKTTimeWeekly, a.MKTTimeMonthly
+    FROM ApplicationSetup a $$;
+
+CREATE FUNCTION ApplicationSetup_MKTTime_Update(p_type varchar) RETURNS void
+LANGUAGE sql AS $$
+    UPDATE ApplicationSetup SET
+        MKTTimeDaily = CASE WHEN p_type = 'D' THEN LOCALTIMESTAMP(0) ELSE MKTTimeDaily END,
+        MKTTimeWeekly = CASE WHEN p_type = 'W' THEN LOCALTIMESTAMP(0) ELSE MKTTimeWeekly END,
+        MKTTimeMonthly = CASE WHEN p_type = 'M' THEN LOCALTIMESTAMP(0) ELSE MKTTimeMonthly END $$;
+
+CREATE FUNCTION ApplicationSetup_MovingMKTTime()
+RETURNS TABLE (MovingMKTDiff integer, MovingMKTTime timestamp)
+LANGUAGE sql AS $$
+    SELECT CASE WHEN a.MovingMKTTime + interval '1 hour' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           a.MovingMKTTime
+    FROM ApplicationSetup a $$;
+
+CREATE FUNCTION ApplicationSetup_MovingMKTTime_Update() RETURNS void
+LANGUAGE sql AS $$ UPDATE ApplicationSetup SET MovingMKTTime = LOCALTIMESTAMP(0) $$;
+
+-- The active equipment, of one branch when p_branch is not 0.
+CREATE FUNCTION EquipmentMaster_Populate(p_id integer, p_branch integer DEFAULT 0)
+RETURNS SETOF EquipmentMaster
+LANGUAGE sql AS $$
+    SELECT * FROM EquipmentMaster
+    WHERE IsActive = 1 AND (p_id = 0 OR EquipmentMasterId = p_id)
+      AND (p_branch = 0 OR BranchId = p_branch)
+    ORDER BY EquipmentMasterId $$;
+
+-- The MKT of the temperature logs of one equipment with p_from <= LogDateTime < p_to.
+CREATE FUNCTION EquipmentMasterLog_MKT(p_id integer, p_from timestamp, p_to timestamp)
+RETURNS numeric
+LANGUAGE plpgsql AS $$
+DECLARE v_mkt numeric;
+BEGIN
+    EXECUTE format('SELECT 10000 / (-ln(avg(exp(-10000 / (l.ParameterValue + 273.15))))) - 273.15
+        FROM %I l JOIN EquipmentMasterParameter p USING (EquipmentMasterParameterId)
+        WHERE p.ParameterType = ''Temperature'' AND l.LogDateTime >= $1 AND l.LogDateTime < $2',
+        'equipmentmasterlog_' || p_id) INTO v_mkt USING p_from, p_to;
+    RETURN v_mkt;
+END $$;
+
+-- The complete periods of one equipment that have logs and no MKT yet.
+CREATE FUNCTION EquipmentMasterLogMKT_GetPending(p_id integer, p_type varchar)
+RETURNS TABLE (StartDate timestamp, EndDate timestamp)
+LANGUAGE plpgsql AS $$
+DECLARE v_unit text := CASE p_type WHEN 'W' THEN 'week' WHEN 'M' THEN 'month' ELSE 'day' END;
+BEGIN
+    RETURN QUERY EXECUTE format('SELECT s, s + $1 FROM (SELECT DISTINCT date_trunc($2, LogDateTime) s FROM %I) p
+        WHERE s + $1 <= LOCALTIMESTAMP AND NOT EXISTS (SELECT FROM EquipmentMasterMKT m
+            WHERE m.EquipmentMasterId = $3 AND m.MKTType = $4 AND m.StartDate = p.s)
+        ORDER BY s', 'equipmentmasterlog_' || p_id)
+    USING ('1 ' || v_unit)::interval, v_unit, p_id, p_type;
+END $$;
+
+CREATE FUNCTION EquipmentMasterMKT_Manage(p_start timestamp, p_end timestamp, p_id integer, p_type varchar)
+RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO EquipmentMasterMKT (EquipmentMasterId, MKTType, StartDate, EndDate, MKTValue)
+    SELECT p_id, p_type, p_start, p_end, v FROM EquipmentMasterLog_MKT(p_id, p_start, p_end) v
+    WHERE v IS NOT NULL
+    ON CONFLICT (EquipmentMasterId, MKTType, StartDate) DO UPDATE SET MKTValue = EXCLUDED.MKTValue $$;
+
+-- The log time to go on from: the last moving MKT window, else the first log.
+CREATE FUNCTION EquipmentMasterLogMovingMKT_GetPending(p_id integer)
+RETURNS TABLE (LogDateTime timestamp)
+LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY EXECUTE format('SELECT COALESCE((SELECT max(FromDate) FROM EquipmentMasterMovingMKT
+        WHERE EquipmentMasterId = $1), min(LogDateTime)) FROM %I HAVING count(*) > 0',
+        'equipmentmasterlog_' || p_id) USING p_id;
+END $$;
+
+-- The distinct log times of one equipment from p_from to p_to.
+CREATE FUNCTION EquipmentMasterLog_ListData(p_from timestamp, p_to timestamp, p_id integer)
+RETURNS TABLE (LogDateTime timestamp)
+LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY EXECUTE format('SELECT DISTINCT LogDateTime FROM %I
+        WHERE LogDateTime BETWEEN $1 AND $2 ORDER BY 1', 'equipmentmasterlog_' || p_id)
+    USING p_from, p_to;
+END $$;
+
+-- The window p_from to p_to takes both ends.
+CREATE FUNCTION EquipmentMasterMovingMKT_Manage(p_from timestamp, p_to timestamp, p_id integer)
+RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO EquipmentMasterMovingMKT (EquipmentMasterId, FromDate, ToDate, MKTValue)
+    SELECT p_id, p_from, p_to, v FROM EquipmentMasterLog_MKT(p_id, p_from, p_to + interval '1 second') v
+    WHERE v IS NOT NULL
+    ON CONFLICT (EquipmentMasterId, FromDate) DO UPDATE SET MKTValue = EXCLUDED.MKTValue $$;
