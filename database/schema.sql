@@ -142,7 +142,7 @@ CREATE TABLE EmailLog (
     EquipmentMasterId integer REFERENCES EquipmentMaster,
     EquipmentMasterAlarmAuditTrailId integer REFERENCES EquipmentMasterAlarmAuditTrail,
     EmailDateTime timestamp NOT NULL DEFAULT LOCALTIMESTAMP(0),
-    EmailFromAddress varchar(100) NOT NULL DEFAULT '',
+    EmailFromAddress varchar(100),
     EmailToAddress varchar(100) NOT NULL DEFAULT '',
     EmailSubject varchar(200) NOT NULL DEFAULT '',
     EmailMessage text NOT NULL DEFAULT '',
@@ -298,3 +298,88 @@ LANGUAGE sql AS $$
     SELECT p_id, p_from, p_to, v FROM EquipmentMasterLog_MKT(p_id, p_from, p_to + interval '1 second') v
     WHERE v IS NOT NULL
     ON CONFLICT (EquipmentMasterId, FromDate) DO UPDATE SET MKTValue = EXCLUDED.MKTValue $$;
+
+-- Clock-sync requests for the equipment, recorded for the equipment to act on.
+CREATE TABLE EquipmentMasterSyncDate (
+    EquipmentMasterSyncDateId serial PRIMARY KEY,
+    EquipmentMasterId integer NOT NULL REFERENCES EquipmentMaster,
+    RequestDateTime timestamp NOT NULL DEFAULT LOCALTIMESTAMP(0),
+    UserId varchar(20) NOT NULL,
+    Remark varchar(200) NOT NULL
+);
+
+CREATE FUNCTION ApplicationSetup_BackupTime_Update() RETURNS void
+LANGUAGE sql AS $$ UPDATE ApplicationSetup SET BackupTime = LOCALTIMESTAMP(0) $$;
+
+CREATE FUNCTION ApplicationSetup_ListData(p_id integer DEFAULT 0) RETURNS SETOF ApplicationSetup
+LANGUAGE sql AS $$ SELECT * FROM ApplicationSetup $$;
+
+CREATE FUNCTION ApplicationSetup_ServerServiceRestartTime()
+RETURNS TABLE (ServerServiceStartTimeDiff integer, ServerServiceStartTime timestamp)
+LANGUAGE sql AS $$
+    SELECT CASE WHEN a.ServerServiceStartTime + interval '1 day' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           a.ServerServiceStartTime
+    FROM ApplicationSetup a $$;
+
+CREATE FUNCTION ApplicationSetup_ServerServiceRestartTime_Update(p_time timestamp) RETURNS void
+LANGUAGE sql AS $$ UPDATE ApplicationSetup SET ServerServiceStartTime = p_time $$;
+
+CREATE FUNCTION UserAuditTrail_Manage(p_user varchar, p_activity text) RETURNS void
+LANGUAGE sql AS $$ INSERT INTO UserAuditTrail (UserId, Activity) VALUES (p_user, p_activity) $$;
+
+-- The branches, or the one branch p_id.
+CREATE FUNCTION BranchMaster_Populate(p_id integer) RETURNS SETOF BranchMaster
+LANGUAGE sql AS $$ SELECT * FROM BranchMaster WHERE p_id = 0 OR BranchId = p_id ORDER BY BranchId $$;
+
+CREATE FUNCTION BranchMaster_ListData(p_id integer, p_unit integer) RETURNS SETOF BranchMaster
+LANGUAGE sql AS $$
+    SELECT * FROM BranchMaster WHERE (p_id = 0 OR BranchId = p_id) AND (p_unit = 0 OR BusinessUnitId = p_unit)
+    ORDER BY BranchId $$;
+
+CREATE FUNCTION BranchMaster_SupervisorEmailTime(p_id integer)
+RETURNS TABLE (SupervisorEmailDiff integer, EmailTime timestamp)
+LANGUAGE sql AS $$
+    SELECT CASE WHEN b.EmailTime + interval '1 day' <= LOCALTIMESTAMP THEN 1 ELSE 0 END, b.EmailTime
+    FROM BranchMaster b WHERE b.BranchId = p_id $$;
+
+CREATE FUNCTION BranchMaster_SupervisorEmailTime_Update(p_id integer) RETURNS void
+LANGUAGE sql AS $$ UPDATE BranchMaster SET EmailTime = LOCALTIMESTAMP(0) WHERE BranchId = p_id $$;
+
+-- The active equipment of a business unit (0 all), or the one equipment p_id.
+CREATE FUNCTION EquipmentMaster_SynDate_ListData(p_id integer, p_unit integer, p_branch integer, p_type integer)
+RETURNS SETOF EquipmentMaster
+LANGUAGE sql AS $$
+    SELECT * FROM EquipmentMaster
+    WHERE IsActive = 1 AND (p_id = 0 OR EquipmentMasterId = p_id)
+      AND (p_unit = 0 OR BusinessUnitId = p_unit) AND (p_branch = 0 OR BranchId = p_branch)
+    ORDER BY EquipmentMasterId $$;
+
+-- p_ids is a comma list of EquipmentMasterId.
+CREATE FUNCTION EquipmentMaster_SyncDate_Manage(p_ids text, p_user varchar, p_remark varchar) RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO EquipmentMasterSyncDate (EquipmentMasterId, UserId, Remark)
+    SELECT id::integer, p_user, p_remark FROM unnest(string_to_array(p_ids, ',')) id $$;
+
+-- The alarms of one equipment not yet acknowledged.
+CREATE FUNCTION EquipmentMasterAlarmAuditTrail_ListData(p_alarm integer, p_id integer, p_type varchar)
+RETURNS SETOF EquipmentMasterAlarmAuditTrail
+LANGUAGE sql AS $$
+    SELECT * FROM EquipmentMasterAlarmAuditTrail
+    WHERE EquipmentMasterId = p_id AND AcknowledgeStatus = 0
+    ORDER BY AlarmLogDateTime $$;
+
+-- The first log time of one equipment with ReviewStatus p_status; no row when there is none.
+CREATE FUNCTION EquipmentMasterLog_LogDateTime_Populate(p_id integer, p_status integer)
+RETURNS TABLE (MINLogDateTime timestamp)
+LANGUAGE plpgsql AS $$
+BEGIN
+    RETURN QUERY EXECUTE format('SELECT min(LogDateTime) FROM %I WHERE ReviewStatus = $1 HAVING count(*) > 0',
+        'equipmentmasterlog_' || p_id) USING p_status;
+END $$;
+
+-- Queues one mail that no alarm raised (test, supervisor and archive mail).
+CREATE FUNCTION EmailLog_ManageTestMail(p_id integer, p_time timestamp, p_from varchar, p_to varchar,
+    p_message text, p_status integer, p_subject varchar) RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO EmailLog (EmailDateTime, EmailFromAddress, EmailToAddress, EmailMessage, EmailStatus, EmailSubject)
+    VALUES (p_time, p_from, p_to, p_message, p_status, p_subject) $$;

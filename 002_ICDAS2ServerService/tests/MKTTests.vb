@@ -9,10 +9,6 @@ Public Class MKTTests
         Return Sql("SELECT MKTValue::float8 FROM EquipmentMasterMKT WHERE EquipmentMasterId = @p1 AND MKTType = @p2 AND StartDate = @p3", intId, strType, dtmStart)
     End Function
 
-    Private Shared Function SecondsSince(ByVal strColumn As String) As Double
-        Return Sql("SELECT EXTRACT(EPOCH FROM LOCALTIMESTAMP - " & strColumn & ")::float8 FROM ApplicationSetup")
-    End Function
-
     <Fact>
     Public Sub DueDailyMKTStoresEachEquipmentsCompleteDaysAndAdvancesTheTime()
         ResetEquipment()

@@ -39,6 +39,19 @@ Public Class ServiceTests
         Return condition()
     End Function
 
+    ''' <summary>
+    ''' A restart batch file in Application.StartupPath that adds a line to a marker file each time
+    ''' it runs; returns the marker's path.
+    ''' </summary>
+    Private Shared Function WriteRestartBatch() As String
+        Dim strBatch As String = Application.StartupPath + "/ICDAS2.1 Server Service.bat"
+        Dim strMarker As String = Path.Combine(Application.StartupPath, "restarted")
+        File.Delete(strMarker)
+        File.WriteAllText(strBatch, "#!/bin/sh" & vbLf & "echo started >> '" & strMarker & "'" & vbLf)
+        Process.Start("chmod", "+x """ & strBatch & """").WaitForExit()
+        Return strMarker
+    End Function
+
     <Fact>
     Public Sub OnStartStartsTheWorkersAndRecordsWhetherEmailAndSmsAreEnabled()
         UpdateTableQuery("UPDATE ApplicationSetup SET AutoEmail='Y', AutoSMS='N'")
@@ -89,19 +102,30 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub CheckDatabaseConnectionStartsTheRestartBatchFileOnceTheDatabaseAnswers()
-        Dim strBatch As String = Application.StartupPath + "/ICDAS2.1 Server Service.bat"
-        Dim strMarker As String = Path.Combine(Application.StartupPath, "restarted")
-        File.Delete(strMarker)
-        File.WriteAllText(strBatch, "#!/bin/sh" & vbLf & "touch '" & strMarker & "'" & vbLf)
-        Process.Start("chmod", "+x """ & strBatch & """").WaitForExit()
+        Dim strMarker As String = WriteRestartBatch()
         Dim objThread As New Thread(AddressOf New Worker(0).CheckDatabaseConnection) With {.IsBackground = True}
         Try
             objThread.Start()
             Assert.True(WaitFor(Function() File.Exists(strMarker)))
         Finally
             objThread.Abort()
-            File.Delete(strBatch)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub GeneralClearsTheRestartFlagAndRestartsOnRequestAndWhenTheScheduledRestartIsDue()
+        UpdateTableQuery("UPDATE ApplicationSetup SET ServiceRestart = 1, ServerServiceStartTime = LOCALTIMESTAMP - interval '2 days'")
+        Dim strMarker As String = WriteRestartBatch()
+        Dim objThread As New Thread(AddressOf New Worker(0).General) With {.IsBackground = True}
+        Try
+            objThread.Start()
+            Assert.True(WaitFor(Function() File.Exists(strMarker) AndAlso File.ReadAllLines(strMarker).Length = 2))
+        Finally
+            objThread.Abort()
+        End Try
+        Assert.Equal("0", GetDATATableField("SELECT ServiceRestart FROM ApplicationSetup", "ServiceRestart", ""))
+        Dim dtmRestart As DateTime = CDate(GetDATATableField("SELECT ServerServiceStartTime FROM ApplicationSetup", "ServerServiceStartTime", ""))
+        Assert.InRange(dtmRestart, Now.AddSeconds(-20), Now)
     End Sub
 
     <Fact>

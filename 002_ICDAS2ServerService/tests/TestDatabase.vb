@@ -38,6 +38,13 @@ Friend Module TestDatabase
         Return intId
     End Function
 
+    ''' <summary>
+    ''' Seconds from a time column of the table's first row until now.
+    ''' </summary>
+    Friend Function SecondsSince(ByVal strColumn As String, Optional ByVal strTable As String = "ApplicationSetup") As Double
+        Return Sql("SELECT EXTRACT(EPOCH FROM LOCALTIMESTAMP - " & strColumn & ")::float8 FROM " & strTable)
+    End Function
+
     Friend Sub AddLog(ByVal intId As Integer, ByVal strType As String, ByVal dtmLog As DateTime, ByVal dblValue As Double)
         Sql("INSERT INTO EquipmentMasterLog_" & intId & " (LogDateTime, EquipmentMasterParameterId, ParameterValue) SELECT @p1, EquipmentMasterParameterId, @p2 FROM EquipmentMasterParameter WHERE EquipmentMasterId = @p3 AND ParameterType = @p4", dtmLog, dblValue, intId, strType)
     End Sub
