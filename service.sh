@@ -14,6 +14,8 @@ case "$1" in
         bash database/start.sh
         dotnet build -nologo -v q $project >/dev/null
         cp /usr/lib/mono/4.5/mono-service.exe "stubs/host/$bat" "$bin/"
+        # The shim that stubs/modem/modem.sh builds lets the service use the modem stand-in's pty.
+        [ -f stubs/modem/tiocm.so ] && export LD_PRELOAD=$PWD/stubs/modem/tiocm.so
         "$bin/$bat" ;;
     stop)
         pid=$(cat "$bin/service.lock")

@@ -1,7 +1,9 @@
 #!/bin/bash
 # Builds both services and their tests and runs every test project under Mono, against the
-# PostgreSQL that database/start.sh starts. Stop a running service first: it shares the database.
+# PostgreSQL that database/start.sh starts, with the GSM modem and SMTP stand-ins. Stop a running
+# service first: it shares the database.
 cd "$(dirname "$0")"
+shim=$PWD/stubs/modem/tiocm.so
 bash database/start.sh || exit 1
 set -o pipefail
 output=$(mktemp)
@@ -10,8 +12,15 @@ for project in */tests/*.Tests.vbproj; do
     if ! log=$(dotnet build -nologo -v q "$project"); then
         echo "$log"; status=1; continue
     fi
-    (cd "$(dirname "$project")/bin/Debug/net48" &&
-        MONO_IOMAP=all mono xunit.console.exe "$(basename "$project" .vbproj).dll" -noshadow) | tee "$output" || status=1
+    out=$(dirname "$project")/bin/Debug/net48
+    # The stand-ins the tests talk to: the GSM modem on COM1 and the SMTP server on port 2525.
+    stubs/modem/modem.sh start "$out" 1
+    /usr/bin/python3 -u -W ignore -m smtpd -n -c DebuggingServer 127.0.0.1:2525 >"$out/smtp.log" 2>&1 &
+    smtp=$!
+    (cd "$out" && LD_PRELOAD=$shim MONO_IOMAP=all \
+        mono xunit.console.exe "$(basename "$project" .vbproj).dll" -noshadow) | tee "$output" || status=1
+    kill $smtp
+    stubs/modem/modem.sh stop "$out" 1
     read -r total errors fails skipped < <(grep "Total:" "$output" |
         sed -E 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/')
     passed=$((passed + ${total:-0} - ${errors:-0} - ${fails:-0} - ${skipped:-0}))

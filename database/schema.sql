@@ -70,6 +70,7 @@ CREATE TABLE BranchMaster (
     BranchName varchar(100) NOT NULL DEFAULT '',
     BusinessUnitId integer NOT NULL DEFAULT 1 REFERENCES BusinessUnit,
     SupervisorEmailAddress varchar(500) NOT NULL DEFAULT '',
+    SupervisorMobileNo varchar(500) NOT NULL DEFAULT '',
     EmailTime timestamp NOT NULL DEFAULT LOCALTIMESTAMP(0),
     ArchiveEmailReminderDate timestamp NOT NULL DEFAULT LOCALTIMESTAMP(0)
 );
@@ -383,3 +384,73 @@ CREATE FUNCTION EmailLog_ManageTestMail(p_id integer, p_time timestamp, p_from v
 LANGUAGE sql AS $$
     INSERT INTO EmailLog (EmailDateTime, EmailFromAddress, EmailToAddress, EmailMessage, EmailStatus, EmailSubject)
     VALUES (p_time, p_from, p_to, p_message, p_status, p_subject) $$;
+
+CREATE FUNCTION ApplicationSetup_TestEmailTime()
+RETURNS TABLE (TestEmailTimeDiff integer, TestEmailTime timestamp, TestEmailAddress varchar, SMTPEmail varchar)
+LANGUAGE sql AS $$
+    SELECT CASE WHEN a.TestEmailTime + interval '1 day' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           a.TestEmailTime, a.TestEmailAddress, a.SMTPEmail
+    FROM ApplicationSetup a $$;
+
+CREATE FUNCTION ApplicationSetup_TestEmailTime_Update() RETURNS void
+LANGUAGE sql AS $$ UPDATE ApplicationSetup SET TestEmailTime = LOCALTIMESTAMP(0) $$;
+
+CREATE FUNCTION ApplicationSetup_TestSMSTime()
+RETURNS TABLE (TestSMSTimeDiff integer, TestSMSTime timestamp, TestSMSMobileNo varchar)
+LANGUAGE sql AS $$
+    SELECT CASE WHEN a.TestSMSTime + interval '1 day' <= LOCALTIMESTAMP THEN 1 ELSE 0 END,
+           a.TestSMSTime, a.TestSMSMobileNo
+    FROM ApplicationSetup a $$;
+
+CREATE FUNCTION ApplicationSetup_TestSMSTime_Update() RETURNS void
+LANGUAGE sql AS $$ UPDATE ApplicationSetup SET TestSMSTime = LOCALTIMESTAMP(0) $$;
+
+-- Queues each alarm not yet queued once as mail, one per supervisor address of the equipment's
+-- branch; ~PV1=01 stands for the equipment's first channel value.
+CREATE FUNCTION EmailLog_Manage() RETURNS void
+LANGUAGE sql AS $$
+    WITH alarm AS (
+        UPDATE EquipmentMasterAlarmAuditTrail SET EmailStatus = 1 WHERE EmailStatus = 0 RETURNING *)
+    INSERT INTO EmailLog (EquipmentMasterId, EquipmentMasterAlarmAuditTrailId, EmailFromAddress,
+        EmailToAddress, EmailSubject, EmailMessage)
+    SELECT a.EquipmentMasterId, a.EquipmentMasterAlarmAuditTrailId, s.SMTPEmail, address,
+           'ALARM - ' || e.EquipmentName,
+           e.EquipmentName || '~' || to_char(a.AlarmLogDateTime, 'DD/MM/YYYY HH24:MI') || '~' || a.AlarmEvent || '~PV1=01'
+    FROM alarm a JOIN EquipmentMaster e USING (EquipmentMasterId)
+    JOIN BranchMaster b USING (BranchId) CROSS JOIN ApplicationSetup s
+    CROSS JOIN unnest(string_to_array(b.SupervisorEmailAddress, ',')) address
+    WHERE address <> '' $$;
+
+-- The same as SMS, one per supervisor mobile number.
+CREATE FUNCTION SMSLog_Manage() RETURNS void
+LANGUAGE sql AS $$
+    WITH alarm AS (
+        UPDATE EquipmentMasterAlarmAuditTrail SET SMSStatus = 1 WHERE SMSStatus = 0 RETURNING *)
+    INSERT INTO SMSLog (EquipmentMasterId, EquipmentMasterAlarmAuditTrailId, SMSFrom, MobileNo, SMSMessage)
+    SELECT a.EquipmentMasterId, a.EquipmentMasterAlarmAuditTrailId, 'SYSTEM', mobile,
+           e.EquipmentName || '~' || to_char(a.AlarmLogDateTime, 'DD/MM/YYYY HH24:MI') || '~' || a.AlarmEvent || '~PV1=01'
+    FROM alarm a JOIN EquipmentMaster e USING (EquipmentMasterId)
+    JOIN BranchMaster b USING (BranchId)
+    CROSS JOIN unnest(string_to_array(b.SupervisorMobileNo, ',')) mobile
+    WHERE mobile <> '' $$;
+
+-- The pending alarm mail.
+CREATE FUNCTION EmailLog_ListData() RETURNS SETOF EmailLog
+LANGUAGE sql AS $$
+    SELECT * FROM EmailLog WHERE EmailStatus = 0 AND EquipmentMasterAlarmAuditTrailId IS NOT NULL
+    ORDER BY EmailLogId $$;
+
+-- The pending mail that no alarm raised.
+CREATE FUNCTION EmailLog_ListData_TestMail() RETURNS SETOF EmailLog
+LANGUAGE sql AS $$
+    SELECT * FROM EmailLog WHERE EmailStatus = 0 AND EquipmentMasterAlarmAuditTrailId IS NULL
+    ORDER BY EmailLogId $$;
+
+CREATE FUNCTION SMSLog_ListData() RETURNS SETOF SMSLog
+LANGUAGE sql AS $$ SELECT * FROM SMSLog WHERE SMSStatus = 0 ORDER BY SMSLogId $$;
+
+CREATE FUNCTION SMSLog_ManageTestSMS(p_id integer, p_time timestamp, p_from varchar, p_mobile varchar,
+    p_message text, p_status integer) RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO SMSLog (SMSDateTime, SMSFrom, MobileNo, SMSMessage, SMSStatus)
+    VALUES (p_time, p_from, p_mobile, p_message, p_status) $$;
