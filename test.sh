@@ -13,13 +13,16 @@ for project in */tests/*.Tests.vbproj; do
         echo "$log"; status=1; continue
     fi
     out=$(dirname "$project")/bin/Debug/net48
-    # The stand-ins the tests talk to: the GSM modem on COM1 and the SMTP server on port 2525.
+    # The stand-ins the tests talk to: the GSM modem on COM1, the SMTP server on port 2525, and
+    # two equipment and a door reader on port 1234.
     stubs/modem/modem.sh start "$out" 1
     /usr/bin/python3 -u -W ignore -m smtpd -n -c DebuggingServer 127.0.0.1:2525 >"$out/smtp.log" 2>&1 &
     smtp=$!
+    /usr/bin/python3 stubs/equipment/equipment.py "$out" 1234 modbus:127.0.0.2 modbus:127.0.0.3 reader:127.0.0.4 &
+    equipment=$!
     (cd "$out" && LD_PRELOAD=$shim MONO_IOMAP=all \
-        mono xunit.console.exe "$(basename "$project" .vbproj).dll" -noshadow) | tee "$output" || status=1
-    kill $smtp
+        timeout 900 mono xunit.console.exe "$(basename "$project" .vbproj).dll" -noshadow) | tee "$output" || status=1
+    kill $smtp $equipment
     stubs/modem/modem.sh stop "$out" 1
     read -r total errors fails skipped < <(grep "Total:" "$output" |
         sed -E 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/')

@@ -228,14 +228,19 @@ LANGUAGE sql AS $$
 CREATE FUNCTION ApplicationSetup_MovingMKTTime_Update() RETURNS void
 LANGUAGE sql AS $$ UPDATE ApplicationSetup SET MovingMKTTime = LOCALTIMESTAMP(0) $$;
 
--- The active equipment, of one branch when p_branch is not 0.
-CREATE FUNCTION EquipmentMaster_Populate(p_id integer, p_branch integer DEFAULT 0)
+-- The active equipment of a business unit (0 all), or the one equipment p_id.
+CREATE FUNCTION EquipmentMaster_ListData(p_id integer, p_branch integer, p_unit integer, p_type integer)
 RETURNS SETOF EquipmentMaster
 LANGUAGE sql AS $$
     SELECT * FROM EquipmentMaster
     WHERE IsActive = 1 AND (p_id = 0 OR EquipmentMasterId = p_id)
-      AND (p_branch = 0 OR BranchId = p_branch)
+      AND (p_branch = 0 OR BranchId = p_branch) AND (p_unit = 0 OR BusinessUnitId = p_unit)
     ORDER BY EquipmentMasterId $$;
+
+-- The active equipment, of one branch when p_branch is not 0.
+CREATE FUNCTION EquipmentMaster_Populate(p_id integer, p_branch integer DEFAULT 0)
+RETURNS SETOF EquipmentMaster
+LANGUAGE sql AS $$ SELECT * FROM EquipmentMaster_ListData(p_id, p_branch, 0, 0) $$;
 
 -- The MKT of the temperature logs of one equipment with p_from <= LogDateTime < p_to.
 CREATE FUNCTION EquipmentMasterLog_MKT(p_id integer, p_from timestamp, p_to timestamp)
@@ -346,14 +351,10 @@ LANGUAGE sql AS $$
 CREATE FUNCTION BranchMaster_SupervisorEmailTime_Update(p_id integer) RETURNS void
 LANGUAGE sql AS $$ UPDATE BranchMaster SET EmailTime = LOCALTIMESTAMP(0) WHERE BranchId = p_id $$;
 
--- The active equipment of a business unit (0 all), or the one equipment p_id.
-CREATE FUNCTION EquipmentMaster_SynDate_ListData(p_id integer, p_unit integer, p_branch integer, p_type integer)
+-- The equipment whose clocks are to be synchronised: the active ones.
+CREATE FUNCTION EquipmentMaster_SynDate_ListData(p_id integer, p_branch integer, p_unit integer, p_type integer)
 RETURNS SETOF EquipmentMaster
-LANGUAGE sql AS $$
-    SELECT * FROM EquipmentMaster
-    WHERE IsActive = 1 AND (p_id = 0 OR EquipmentMasterId = p_id)
-      AND (p_unit = 0 OR BusinessUnitId = p_unit) AND (p_branch = 0 OR BranchId = p_branch)
-    ORDER BY EquipmentMasterId $$;
+LANGUAGE sql AS $$ SELECT * FROM EquipmentMaster_ListData(p_id, p_branch, p_unit, p_type) $$;
 
 -- p_ids is a comma list of EquipmentMasterId.
 CREATE FUNCTION EquipmentMaster_SyncDate_Manage(p_ids text, p_user varchar, p_remark varchar) RETURNS void
@@ -454,3 +455,16 @@ CREATE FUNCTION SMSLog_ManageTestSMS(p_id integer, p_time timestamp, p_from varc
 LANGUAGE sql AS $$
     INSERT INTO SMSLog (SMSDateTime, SMSFrom, MobileNo, SMSMessage, SMSStatus)
     VALUES (p_time, p_from, p_mobile, p_message, p_status) $$;
+
+CREATE FUNCTION EquipmentMasterParameter_ListData(p_id integer) RETURNS SETOF EquipmentMasterParameter
+LANGUAGE sql AS $$
+    SELECT * FROM EquipmentMasterParameter WHERE EquipmentMasterId = p_id ORDER BY EquipmentMasterParameterId $$;
+
+CREATE FUNCTION EquipmentMaster_CheckActiveEquipment(p_unit integer) RETURNS TABLE (ActiveEquipment integer)
+LANGUAGE sql AS $$
+    SELECT count(*)::integer FROM EquipmentMaster WHERE IsActive = 1 AND BusinessUnitId = p_unit $$;
+
+CREATE FUNCTION EquipmentMasterAlarmAuditTrail_Manage(p_id integer, p_time timestamp, p_event text) RETURNS void
+LANGUAGE sql AS $$
+    INSERT INTO EquipmentMasterAlarmAuditTrail (EquipmentMasterId, AlarmLogDateTime, AlarmEvent)
+    VALUES (p_id, p_time, p_event) $$;

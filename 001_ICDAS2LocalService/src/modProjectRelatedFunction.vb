@@ -365,6 +365,8 @@ Module modProjectRelatedFunction
 
                 sw = File.CreateText(Application.StartupPath & "\QUALEMEX.ini")
 
+            Else
+                sw = File.AppendText(Application.StartupPath & "\QUALEMEX.ini")
             End If
 
             sw.WriteLine(Now.ToString("yyyy-MMM-dd HH:mm:ss") & ChrW(9) & strMsg.ToUpper)
@@ -387,7 +389,7 @@ Module modProjectRelatedFunction
             If Not File.Exists(Application.StartupPath & "\Config.ini") Then
 
                 sw = File.CreateText(Application.StartupPath & "\Config.ini")
-                sw.WriteLine(Cryptography.Encrypt(strBusinessUnitCode))
+                sw.WriteLine(clsCryptography.Encrypt(strBusinessUnitCode))
 
             End If
 
@@ -409,6 +411,8 @@ Module modProjectRelatedFunction
 
                 sw = File.CreateText(Application.StartupPath & "\RollBack.ini")
 
+            Else
+                sw = File.AppendText(Application.StartupPath & "\RollBack.ini")
             End If
 
             sw.WriteLine(strRollBackString)
@@ -436,7 +440,7 @@ Module modProjectRelatedFunction
 
             Do While sr.Peek() <> -1
 
-                strTempResult = Cryptography.Decrypt(sr.ReadLine)
+                strTempResult = clsCryptography.Decrypt(sr.ReadLine)
                 If strTempResult = strBusinessUnitCode Then
                     CheckActivation = True
                     Exit Function

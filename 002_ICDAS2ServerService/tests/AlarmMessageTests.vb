@@ -29,16 +29,6 @@ Public Class AlarmMessageTests
         Return intId
     End Function
 
-    Private Shared Sub RunUntil(ByVal objLoop As ThreadStart, ByVal condition As Func(Of Boolean))
-        Dim objThread As New Thread(objLoop) With {.IsBackground = True}
-        Dim dtmEnd As DateTime = Now.AddSeconds(20)
-        objThread.Start()
-        While Not condition() AndAlso Now < dtmEnd
-            Thread.Sleep(200)
-        End While
-        objThread.Abort()
-    End Sub
-
     <Fact>
     Public Sub EachAlarmIsQueuedOnceAsMailToEachAddressAndOnceAsSMS()
         AddAlarm()

@@ -22,34 +22,13 @@ Public Class ServiceTests
 
         Public Sub StopWorkers()
             For Each objThread As Thread In m_ThreadList
-                objThread.Abort()
+                StopThread(objThread)
             Next
         End Sub
     End Class
 
     Private Shared Function ServiceStep(ByVal intId As Integer) As String
         Return GetDATATableField("SELECT ServiceStepValue FROM ServiceStatus WHERE ServiceStatusId=" & intId, "ServiceStepValue", "")
-    End Function
-
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim dtmEnd As DateTime = Now.AddSeconds(15)
-        While Not condition() AndAlso Now < dtmEnd
-            Thread.Sleep(200)
-        End While
-        Return condition()
-    End Function
-
-    ''' <summary>
-    ''' A restart batch file in Application.StartupPath that adds a line to a marker file each time
-    ''' it runs; returns the marker's path.
-    ''' </summary>
-    Private Shared Function WriteRestartBatch() As String
-        Dim strBatch As String = Application.StartupPath + "/ICDAS2.1 Server Service.bat"
-        Dim strMarker As String = Path.Combine(Application.StartupPath, "restarted")
-        File.Delete(strMarker)
-        File.WriteAllText(strBatch, "#!/bin/sh" & vbLf & "echo started >> '" & strMarker & "'" & vbLf)
-        Process.Start("chmod", "+x """ & strBatch & """").WaitForExit()
-        Return strMarker
     End Function
 
     <Fact>
@@ -102,27 +81,15 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub CheckDatabaseConnectionStartsTheRestartBatchFileOnceTheDatabaseAnswers()
-        Dim strMarker As String = WriteRestartBatch()
-        Dim objThread As New Thread(AddressOf New Worker(0).CheckDatabaseConnection) With {.IsBackground = True}
-        Try
-            objThread.Start()
-            Assert.True(WaitFor(Function() File.Exists(strMarker)))
-        Finally
-            objThread.Abort()
-        End Try
+        Dim strMarker As String = WriteRestartBatch("ICDAS2.1 Server Service.bat")
+        Assert.True(RunUntil(AddressOf New Worker(0).CheckDatabaseConnection, Function() File.Exists(strMarker)))
     End Sub
 
     <Fact>
     Public Sub GeneralClearsTheRestartFlagAndRestartsOnRequestAndWhenTheScheduledRestartIsDue()
         UpdateTableQuery("UPDATE ApplicationSetup SET ServiceRestart = 1, ServerServiceStartTime = LOCALTIMESTAMP - interval '2 days'")
-        Dim strMarker As String = WriteRestartBatch()
-        Dim objThread As New Thread(AddressOf New Worker(0).General) With {.IsBackground = True}
-        Try
-            objThread.Start()
-            Assert.True(WaitFor(Function() File.Exists(strMarker) AndAlso File.ReadAllLines(strMarker).Length = 2))
-        Finally
-            objThread.Abort()
-        End Try
+        Dim strMarker As String = WriteRestartBatch("ICDAS2.1 Server Service.bat")
+        Assert.True(RunUntil(AddressOf New Worker(0).General, Function() File.Exists(strMarker) AndAlso File.ReadAllLines(strMarker).Length = 2))
         Assert.Equal("0", GetDATATableField("SELECT ServiceRestart FROM ApplicationSetup", "ServiceRestart", ""))
         Dim dtmRestart As DateTime = CDate(GetDATATableField("SELECT ServerServiceStartTime FROM ApplicationSetup", "ServerServiceStartTime", ""))
         Assert.InRange(dtmRestart, Now.AddSeconds(-20), Now)
@@ -132,13 +99,7 @@ Public Class ServiceTests
     Public Sub OnePassOfTheHeartbeatRecordsTheServiceAsPolled()
         UpdateTableQuery("UPDATE ApplicationSetup SET CommunicationStatus=0, ApplicationStatus=NULL")
         UpdateServiceTableQuery(1, "")
-        Dim objThread As New Thread(AddressOf New Worker(0).UpdateCommunicationStatus) With {.IsBackground = True}
-        Try
-            objThread.Start()
-            Assert.True(WaitFor(Function() ServiceStep(1) <> ""))
-        Finally
-            objThread.Abort()
-        End Try
+        Assert.True(RunUntil(AddressOf New Worker(0).UpdateCommunicationStatus, Function() ServiceStep(1) <> ""))
         Dim strPoll As String = ServiceStep(1)
         Assert.StartsWith("SERVICE LAST POLL AT ", strPoll)
         Dim dtmPoll As DateTime = DateTime.ParseExact(strPoll.Substring(21), "yyyy-MMM-dd HH:mm:ss", Nothing)

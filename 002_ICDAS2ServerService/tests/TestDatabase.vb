@@ -1,7 +1,11 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Windows.Forms
 Imports Npgsql
 
 ''' <summary>
-''' Test data written straight into the test database, with values bound as parameters.
+''' Test data written straight into the test database, with values bound as parameters, and the
+''' helpers that run a service's endless loops; shared by both services' tests.
 ''' </summary>
 Friend Module TestDatabase
     Private Const ConnectionString As String = "Host=localhost;Database=ICDAS2_1;Username=icdas;Password=icdas;Pooling=false"
@@ -48,4 +52,42 @@ Friend Module TestDatabase
     Friend Sub AddLog(ByVal intId As Integer, ByVal strType As String, ByVal dtmLog As DateTime, ByVal dblValue As Double)
         Sql("INSERT INTO EquipmentMasterLog_" & intId & " (LogDateTime, EquipmentMasterParameterId, ParameterValue) SELECT @p1, EquipmentMasterParameterId, @p2 FROM EquipmentMasterParameter WHERE EquipmentMasterId = @p3 AND ParameterType = @p4", dtmLog, dblValue, intId, strType)
     End Sub
+
+    ''' <summary>
+    ''' Runs an endless loop on a thread of its own until the condition holds, at most 20 s;
+    ''' returns the condition.
+    ''' </summary>
+    Friend Function RunUntil(ByVal objLoop As ThreadStart, ByVal condition As Func(Of Boolean)) As Boolean
+        Dim objThread As New Thread(objLoop) With {.IsBackground = True}
+        Dim dtmEnd As DateTime = Now.AddSeconds(20)
+        objThread.Start()
+        While Not condition() AndAlso Now < dtmEnd
+            Thread.Sleep(200)
+        End While
+        StopThread(objThread)
+        Return condition()
+    End Function
+
+    ''' <summary>
+    ''' Aborts the thread until it has ended: an abort that arrives inside a mail or port call can
+    ''' be lost.
+    ''' </summary>
+    Friend Sub StopThread(ByVal objThread As Thread)
+        Do
+            objThread.Abort()
+        Loop Until objThread.Join(1000)
+    End Sub
+
+    ''' <summary>
+    ''' A restart batch file of that name in Application.StartupPath that adds a line to a marker
+    ''' file each time it runs; returns the marker's path.
+    ''' </summary>
+    Friend Function WriteRestartBatch(ByVal strName As String) As String
+        Dim strBatch As String = Application.StartupPath + "/" + strName
+        Dim strMarker As String = Path.Combine(Application.StartupPath, "restarted")
+        File.Delete(strMarker)
+        File.WriteAllText(strBatch, "#!/bin/sh" & vbLf & "echo started >> '" & strMarker & "'" & vbLf)
+        Process.Start("chmod", "+x """ & strBatch & """").WaitForExit()
+        Return strMarker
+    End Function
 End Module

@@ -1,0 +1,1 @@
+ICDAS2.1 Server Service.bat
