@@ -9,8 +9,8 @@ Imports System.Windows.Forms
 ''' The local service's workers. Service1.OnStart starts one LogThread per equipment (index 1 to
 ''' n of the modDeclaration arrays), then RealTimeThread, General, ActivationCheck and
 ''' BiometricThread, or only CheckDatabaseConnection when the database can't be reached. Each is
-''' an endless loop around one pass; the equipment loops wait before their pass, so the activation
-''' check has run first.
+''' an endless loop around one pass. The equipment passes run only while the activation check
+''' holds (intDongelCheck = 1), and their loops wait before the first, so that the check has run.
 ''' </summary>
 Public Class clsThread
     Private Const fctReadHoldingRegister As Byte = &H3
@@ -88,7 +88,7 @@ Public Class clsThread
     Public Sub RealTimeThread()
         While True
             Thread.Sleep(5000)
-            If intDongelCheck = 1 Then RealTimePass()
+            RealTimePass()
         End While
     End Sub
 
@@ -97,6 +97,7 @@ Public Class clsThread
     ''' records an alarm when a Temperature or Humidity channel goes out of its limits.
     ''' </summary>
     Friend Sub RealTimePass()
+        If intDongelCheck <> 1 Then Exit Sub
         If strChannelState Is Nothing Then ReDim strChannelState(intTotalActiveEquipment, 20)
         For i As Integer = 1 To intTotalActiveEquipment
             Try
@@ -137,7 +138,7 @@ Public Class clsThread
     Public Sub LogThread()
         While True
             Thread.Sleep(5000)
-            If intDongelCheck = 1 Then LogPass()
+            LogPass()
         End While
     End Sub
 
@@ -146,6 +147,7 @@ Public Class clsThread
     ''' last log time, in one transaction.
     ''' </summary>
     Friend Sub LogPass()
+        If intDongelCheck <> 1 Then Exit Sub
         Dim i As Integer = m_ThreadIndex
         Dim dtmLog As DateTime = Now.Date.AddHours(Now.Hour).AddMinutes(Now.Minute)
         Dim strLogDateTime As String = dtmLog.ToString("yyyy\/MM\/dd HH:mm")
@@ -186,7 +188,7 @@ Public Class clsThread
     Public Sub BiometricThread()
         While True
             Thread.Sleep(5000)
-            If intDongelCheck = 1 Then BiometricPass()
+            BiometricPass()
         End While
     End Sub
 
@@ -194,6 +196,7 @@ Public Class clsThread
     ''' Records a door access when an equipment's reader reports a user other than the last one.
     ''' </summary>
     Friend Sub BiometricPass()
+        If intDongelCheck <> 1 Then Exit Sub
         For i As Integer = 1 To intTotalActiveEquipment
             If strBiometricIPAddress(i) <> "" Then
                 Try

@@ -146,6 +146,11 @@ Public Class LocalServiceTests
         Assert.Equal(0, intDongelCheck)
         Assert.Contains("ACTIVATION CHECK FAILED: CL32.DLL", File.ReadAllText(Path.Combine(Application.StartupPath, "QUALEMEX.ini")))
         Assert.Equal(0L, m_Fixture.StoredAfterStart)
+        Sql("DELETE FROM EquipmentMasterLog_1; UPDATE EquipmentMasterParameter SET ParameterRealValue = 0")
+        Call New clsThread(1).LogPass()
+        Call New clsThread(3).RealTimePass()
+        Assert.Equal(0L, Sql("SELECT count(*) FROM EquipmentMasterLog_1"))
+        Assert.Equal(0L, Sql("SELECT count(*) FROM EquipmentMasterParameter WHERE ParameterRealValue <> 0"))
     End Sub
 
     <Fact>
@@ -169,6 +174,7 @@ Public Class LocalServiceTests
     <Fact>
     Public Sub LogPassStoresARowPerChannelOnceAMinuteInOneTransaction()
         LocalServiceFixture.WriteRegisters("127.0.0.2", "55,-456")
+        intDongelCheck = 1
         Dim objThread As New clsThread(1)
 
         objThread.LogPass()
@@ -194,6 +200,7 @@ Public Class LocalServiceTests
     Public Sub RealTimePassStoresTheValuesAndRecordsOneAlarmPerLimitCrossing()
         Sql("DELETE FROM EquipmentMasterAlarmAuditTrail")
         LocalServiceFixture.WriteRegisters("127.0.0.2", "50,450")
+        intDongelCheck = 1
         strEquipmentId(2) = "127.0.0.9"
         Dim objThread As New clsThread(3)
 
@@ -217,6 +224,7 @@ Public Class LocalServiceTests
         Sql("DELETE FROM EquipmentMasterAlarmAuditTrail")
         Dim strAccess As String = Path.Combine(Application.StartupPath, "127.0.0.4.access")
         File.WriteAllText(strAccess, "1001,John Smith")
+        intDongelCheck = 1
         Dim objThread As New clsThread(6)
 
         objThread.BiometricPass()
