@@ -88,7 +88,11 @@ Public Class clsThread
     Public Sub RealTimeThread()
         While True
             Thread.Sleep(5000)
-            RealTimePass()
+            Try
+                RealTimePass()
+            Catch ex As Exception
+
+            End Try
         End While
     End Sub
 
@@ -138,7 +142,11 @@ Public Class clsThread
     Public Sub LogThread()
         While True
             Thread.Sleep(5000)
-            LogPass()
+            Try
+                LogPass()
+            Catch ex As Exception
+
+            End Try
         End While
     End Sub
 
@@ -149,7 +157,8 @@ Public Class clsThread
     Friend Sub LogPass()
         If intDongelCheck <> 1 Then Exit Sub
         Dim i As Integer = m_ThreadIndex
-        Dim dtmLog As DateTime = Now.Date.AddHours(Now.Hour).AddMinutes(Now.Minute)
+        Dim dtmNow As DateTime = Now
+        Dim dtmLog As New DateTime(dtmNow.Year, dtmNow.Month, dtmNow.Day, dtmNow.Hour, dtmNow.Minute, 0)
         Dim strLogDateTime As String = dtmLog.ToString("yyyy\/MM\/dd HH:mm")
         If strLogDateTime = strLastLogDateTime(i) Then Exit Sub
         Dim dblValues() As Double
@@ -188,7 +197,11 @@ Public Class clsThread
     Public Sub BiometricThread()
         While True
             Thread.Sleep(5000)
-            BiometricPass()
+            Try
+                BiometricPass()
+            Catch ex As Exception
+
+            End Try
         End While
     End Sub
 
