@@ -7,7 +7,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' A register layout: an array of a type that can't cross application domains.
+''' The shape of an array whose elements can't cross application domains.
 ''' </summary>
 <Serializable>
 Public Class ArrayShape
