@@ -339,14 +339,17 @@ Public Class Service1
 
         Catch ex As Exception
             ' Any exception anywhere in the Try block lands here, including a failure after some
-            ' workers have already started. Those workers keep running. A single
-            ' CheckDatabaseConnection worker with id 0 is started.
+            ' workers have already started. Those workers keep running. The cause goes to the
+            ' error log file, and a single CheckDatabaseConnection worker with id 0 is started.
+            WriteLogFile("OnStart ERROR MESSAGE " & ex.Message.ToString, 2, "")
             m_ThreadList.Add(Nothing)
             clsThreadObject = New clsThread(0)
             thrThreadObject = New Threading.Thread(AddressOf clsThreadObject.CheckDatabaseConnection)
             thrThreadObject.IsBackground = True
             thrThreadObject.Name = 0
             thrThreadObject.Start()
+        Finally
+            If Not IsNothing(conn) Then conn.Close()
         End Try
     End Sub
 

@@ -8,8 +8,8 @@ Imports System.Threading.Monitor
 Imports System.Configuration
 
 ''' <summary>
-''' Module members are shared by every caller. connTemp, strQuery, myCommand, myTempCommand and
-''' MyChildReader are single instances reused by several methods below.
+''' Module members are shared by every caller. MyChildReader is a single instance reused by
+''' CheckActiveEquipment and CheckServiceStatus.
 ''' </summary>
 Module modDeclaration
 
@@ -41,8 +41,6 @@ Module modDeclaration
 
     Public strBusinessUnitCode As String
     Public strErrorMessage As String
-    Dim strQuery As String
-    Dim myCommand As OleDbCommand
 
     Public strEquipmentId(), strEquipmentName(), strLastLogDateTime(), strTempDataLogDatetime() As String
     Public intEquipmentMasterId(), intVersion() As Integer
@@ -93,8 +91,6 @@ Module modDeclaration
     Public MyChildDataAdapter As OleDbDataAdapter
     Public MyChildReader As OleDbDataReader
 
-    Dim connTemp As OleDbConnection
-    Dim myTempCommand As OleDbCommand
     Public intDeviceCount As Integer
 
     Public socketServerDatalog() As Socket
@@ -199,6 +195,9 @@ Module modDeclaration
     ''' to the caller.
     ''' </summary>
     Public Sub UpdateErrorLog(ByVal strErrorMessage As String)
+        Dim connTemp As OleDbConnection
+        Dim strQuery As String
+        Dim myCommand As OleDbCommand
         Try
             connTemp = New OleDbConnection(strConnectionString)
             connTemp.Open()
@@ -210,18 +209,19 @@ Module modDeclaration
             myCommand.ExecuteNonQuery()
 
             myCommand.Dispose()
-            connTemp.Close()
 
         Catch ex As Exception
 
+        Finally
+            If Not IsNothing(connTemp) Then connTemp.Close()
         End Try
     End Sub
 
 
 
     ''' <summary>
-    ''' Opens a fresh connection for each statement. Errors are swallowed, so callers cannot tell
-    ''' whether the statement ran.
+    ''' Opens a fresh connection for each statement. Errors go to the error log file only, so
+    ''' callers cannot tell whether the statement ran.
     ''' </summary>
     Public Sub UpdateTableQuery(ByVal strTempQuery As String)
 
@@ -243,7 +243,7 @@ Module modDeclaration
             myTempCommand.Dispose()
 
         Catch ex As Exception
-
+            WriteLogFile(ex.Message.ToString, 2, "")
         Finally
             connTemp1.Close()
         End Try
@@ -257,6 +257,7 @@ Module modDeclaration
     ''' </summary>
     Public Function UpdateTransactionQuery(ByVal intThreadIndex As Integer, ByVal strTempQuery As String) As Boolean
         Dim strTempQueryShared As String
+        Dim myTempCommand As OleDbCommand
         Try
             strTempQueryShared = strTempQuery
             myTempCommand = New OleDbCommand(strTempQueryShared, connEquipment(intThreadIndex))
@@ -305,6 +306,7 @@ Module modDeclaration
     End Sub
 
     Public Function CheckActiveEquipment() As Integer
+        Dim connTemp As OleDbConnection
         Try
             connTemp = New OleDbConnection(strConnectionString)
             connTemp.Open()
@@ -344,6 +346,7 @@ Module modDeclaration
         End Try
     End Function
     Public Function CheckServiceStatus() As Integer
+        Dim connTemp As OleDbConnection
         Try
             connTemp = New OleDbConnection(strConnectionString)
             connTemp.Open()

@@ -191,7 +191,7 @@ Module modProjectRelatedFunction
             For i = 0 To byteArr.Length - 1
                 retByte(i) = String.Format("{0:X}", byteArr(i))
                 If (i >= 1) Then
-                    If (intCheckSum = 0) Then
+                    If (i = 1) Then
                         intCheckSum = Convert.ToInt32(retByte(0).ToString(), 16) Xor Convert.ToInt32(retByte(i).ToString(), 16)
                     Else
                         intCheckSum = intCheckSum Xor Convert.ToInt32(retByte(i).ToString(), 16)

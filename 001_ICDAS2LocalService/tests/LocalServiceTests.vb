@@ -34,12 +34,15 @@ Public Class ServiceStart
     ''' <summary>
     ''' Runs OnStart, lets the workers make their first passes, and returns modDeclaration's values
     ''' as OnStart left them (arrays of other types as their shape), with the number of live log
-    ''' threads.
+    ''' threads and of the connections that OnStart left open.
     ''' </summary>
     Public Function Start() As Dictionary(Of String, Object)
-        Call New HostedService().Start()
+        Dim objService As New HostedService
+        objService.Start()
         Thread.Sleep(7000)
         Dim snapshot As New Dictionary(Of String, Object)
+        snapshot("OpenStartConnections") = Sql("SELECT count(*) FROM pg_stat_activity WHERE state = 'idle' AND query ~* 'EquipmentMasterParameter_ListData'")
+        GC.KeepAlive(objService)
         For Each objField As FieldInfo In Fields
             Dim value As Object = objField.GetValue(Nothing)
             If TypeOf value Is Array AndAlso Not value.GetType().GetElementType().IsSerializable Then
@@ -142,6 +145,7 @@ Public Class LocalServiceTests
         Assert.Equal("0.0", strSensorUpperUpperValue1(2))
         Assert.Equal("127.0.0.4", strBiometricIPAddress(1))
         Assert.Equal(2, CInt(m_Fixture.Snapshot("LogThreadsAlive")))
+        Assert.Equal(0L, m_Fixture.Snapshot("OpenStartConnections"))
 
         Assert.Equal(0, intDongelCheck)
         Assert.Contains("ACTIVATION CHECK FAILED: CL32.DLL", File.ReadAllText(Path.Combine(Application.StartupPath, "QUALEMEX.ini")))
@@ -167,8 +171,11 @@ Public Class LocalServiceTests
         Assert.Equal(strSoftKey, Security.FingerPrint.Value())
 
         intDongelCheck = 1
-        Assert.True(RunUntil(AddressOf New clsThread(4).ActivationCheck, Function() intDongelCheck = 0))
-        Assert.Contains("NO ACTIVATION FOR BUSINESS UNIT 1 IN CONFIG.INI", File.ReadAllText(Path.Combine(Application.StartupPath, "QUALEMEX.ini")))
+        ' Until the refusal is written, not only set: the worker is stopped once the condition holds.
+        Dim strDongle As String = Path.Combine(Application.StartupPath, "QUALEMEX.ini")
+        Dim lngLength As Long = New FileInfo(strDongle).Length
+        Assert.True(RunUntil(AddressOf New clsThread(4).ActivationCheck, Function() intDongelCheck = 0 AndAlso New FileInfo(strDongle).Length > lngLength))
+        Assert.Contains("NO ACTIVATION FOR BUSINESS UNIT 1 IN CONFIG.INI", File.ReadAllText(strDongle))
     End Sub
 
     <Fact>
@@ -190,10 +197,12 @@ Public Class LocalServiceTests
 
         ' The third channel's row is refused, so the two before it are rolled back.
         Sql("ALTER TABLE EquipmentMasterLog_2 ADD CHECK (EquipmentMasterParameterId <> 5)")
+        Dim strRollBack As String = Path.Combine(Application.StartupPath, "RollBack.ini")
+        File.WriteAllText(strRollBack, "earlier" & vbLf)
         Call New clsThread(2).LogPass()
         Assert.Equal(0L, Sql("SELECT count(*) FROM EquipmentMasterLog_2"))
         Assert.Equal(DBNull.Value, Sql("SELECT EquipmentLastLogDateTime FROM EquipmentMaster WHERE EquipmentMasterId = 2"))
-        Assert.Contains("INSERT INTO EquipmentMasterLog_2", File.ReadAllText(Path.Combine(Application.StartupPath, "RollBack.ini")))
+        Assert.Matches("^earlier\n.*INSERT INTO EquipmentMasterLog_2", File.ReadAllText(strRollBack))
     End Sub
 
     <Fact>
@@ -242,6 +251,12 @@ Public Class LocalServiceTests
         Dim strMarker As String = WriteRestartBatch("ICDAS2.1 Local Service.bat")
         Assert.True(RunUntil(AddressOf New clsThread(3).General, Function() File.Exists(strMarker)))
         Assert.Equal(0, CInt(Sql("SELECT ServiceRestart FROM ApplicationSetup")))
+        Assert.True(ClosesItsConnections(Sub() CheckActiveEquipment(), "EquipmentMaster_CheckActiveEquipment"))
+    End Sub
+
+    <Fact>
+    Public Sub GetCRCCheksumIsTheXorOfEveryByte()
+        Assert.Equal("42", GetCRCCheksum("AAB"))
     End Sub
 
     <Fact>

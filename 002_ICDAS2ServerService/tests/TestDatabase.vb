@@ -54,6 +54,18 @@ Friend Module TestDatabase
     End Sub
 
     ''' <summary>
+    ''' Runs the action and returns whether, a second later, it has left no more idle connections
+    ''' whose last statement matches the pattern than there were before.
+    ''' </summary>
+    Friend Function ClosesItsConnections(ByVal objAction As Action, ByVal strPattern As String) As Boolean
+        Const strIdle As String = "SELECT count(*) FROM pg_stat_activity WHERE state = 'idle' AND query ~* @p1"
+        Dim lngBefore As Long = Sql(strIdle, strPattern)
+        objAction()
+        Thread.Sleep(1000)
+        Return Sql(strIdle, strPattern) <= lngBefore
+    End Function
+
+    ''' <summary>
     ''' Runs an endless loop on a thread of its own until the condition holds, at most 20 s;
     ''' returns the condition.
     ''' </summary>
