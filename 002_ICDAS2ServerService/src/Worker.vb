@@ -335,8 +335,8 @@ Public Class Worker
         End While
     End Sub
     Public Sub SupervisorEmail()
+        Dim connTemp_Temp As OleDb.OleDbConnection
         Try
-            Dim connTemp_Temp As OleDb.OleDbConnection
             Dim MyChildReader As OleDb.OleDbDataReader
             connTemp_Temp = New OleDb.OleDbConnection(strConnectionString)
             connTemp_Temp.Open()
@@ -352,6 +352,8 @@ Public Class Worker
             MyChildReader.Close()
         Catch ex As Exception
 
+        Finally
+            connTemp_Temp.Close()
         End Try
     End Sub
     Public Sub GetSupervisorEmail(ByVal Id As String)
@@ -919,6 +921,7 @@ Public Class Worker
                 End If
             End While
             MyChildReader.Close()
+            mailComm.Dispose()
         Catch ex As Exception
             connTemp_Temp.Close()
         Finally
@@ -970,6 +973,7 @@ Public Class Worker
                 End If
             End While
             MyChildReader.Close()
+            mailComm.Dispose()
         Catch ex As Exception
             connTemp_Temp.Close()
         Finally
@@ -1113,10 +1117,10 @@ Public Class Worker
         End Try
     End Sub
     ''' <summary>
-    ''' Sends the three statements as one batch on connTemp. The connection replaces the field
-    ''' value, so the caller's Finally closes this connection rather than the one it opened.
+    ''' Sends the three statements as one batch on a connection of its own, which it closes.
     ''' </summary>
     Private Sub ShrinkDataBase(ByVal dbName As String)
+        Dim connTemp As OleDb.OleDbConnection
         Try
             Dim sqlCommand As Object = Nothing
             Dim ls_shrink As String
@@ -1135,6 +1139,8 @@ Public Class Worker
             sqlCommand.CommandType = CommandType.Text
             sqlCommand.ExecuteNonQuery()
         Catch ex As Exception
+        Finally
+            connTemp.Close()
         End Try
     End Sub
     Private Sub SyncRTC()
@@ -1177,8 +1183,8 @@ Public Class Worker
     ''' timer. A failure in one branch is caught, and the loop continues with the next branch.
     ''' </summary>
     Public Sub AutoArchiveEmailGenerate()
+        Dim connTemp_Temp As OleDb.OleDbConnection
         Try
-            Dim connTemp_Temp As OleDb.OleDbConnection
             connTemp_Temp = New OleDb.OleDbConnection(strConnectionString)
             connTemp_Temp.Open()
             Dim myCommand As Object
@@ -1225,6 +1231,8 @@ Public Class Worker
             myChildReader.Close()
         Catch ex As Exception
 
+        Finally
+            connTemp_Temp.Close()
         End Try
 
     End Sub
@@ -1414,10 +1422,9 @@ Public Class Worker
         ' trims, so an argument above 255 yields more than two hex digits and shifts the other
         ' value.
         CalDecimalValue = Convert.ToInt64((MakeString1(Hex(intFirstValue), 2) & MakeString1(Hex(intSecondValue), 2)), 16)
-        ' Values above 32768 are mapped to negative two's-complement numbers. For example, FFFE is
-        ' 65534, and 65534 - 65536 gives -2, while 8001 gives -32767. Exactly 32768 is not above
-        ' the limit, so it is returned as +32768.
-        If CalDecimalValue > 32768 Then
+        ' Values above 32767 are mapped to negative two's-complement numbers. For example, FFFE is
+        ' 65534, and 65534 - 65536 gives -2, while 8000 gives -32768.
+        If CalDecimalValue > 32767 Then
             CalDecimalValue = CalDecimalValue - 65536
         End If
         Return CalDecimalValue

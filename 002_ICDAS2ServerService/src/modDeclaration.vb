@@ -102,7 +102,8 @@ Module modDeclaration
     End Function
     ''' <summary>
     ''' The strErrorMessage parameter hides the module field of that name. connTemp and myCommand
-    ''' are shared module fields, so calls must not overlap across threads.
+    ''' are shared module fields, so calls must not overlap across threads. A failure goes to the
+    ''' log file.
     ''' </summary>
     Sub UpdateErrorLog(ByVal strErrorMessage As String)
         Try
@@ -117,15 +118,15 @@ Module modDeclaration
             myCommand.ExecuteNonQuery()
             myCommand.Dispose()
 
-            connTemp.Close()
-
         Catch ex As Exception
-            MsgBox("UpdateErrorLog " & ex.Message)
+            WriteLogFile("UpdateErrorLog " & ex.Message)
+        Finally
+            If Not connTemp Is Nothing Then connTemp.Close()
         End Try
     End Sub
     ''' <summary>
     ''' Runs the text as given, so embedded quotes must already be doubled with ReplaceStr. Errors
-    ''' are swallowed, and the two sleeps add at least 200 ms per call.
+    ''' go to the log file only, and the two sleeps add at least 200 ms per call.
     ''' </summary>
     Sub UpdateTableQuery(ByVal strTempQuery As String)
         Dim conn As OleDb.OleDbConnection
@@ -142,6 +143,7 @@ Module modDeclaration
             myCommand.ExecuteNonQuery()
             myCommand.Dispose()
         Catch ex As Exception
+            WriteLogFile("UpdateTableQuery " & ex.Message)
         Finally
             conn.Close()
         End Try

@@ -26,7 +26,7 @@ Public Class BackupAndReminderTests
         Sql("UPDATE ApplicationSetup SET BackupTime = LOCALTIMESTAMP - interval '2 days', BackupLocalPath = @p1, BackupRemotePath = @p2", strLocal, strRemote)
         UpdateServiceTableQuery(2, "")
 
-        Call New Worker(0).AutoDatabaseBackUp()
+        Assert.True(ClosesItsConnections(Sub() Call New Worker(0).AutoDatabaseBackUp(), "ApplicationSetup_BackupTime\(|BranchMaster_Populate"))
 
         For Each strFile As String In {strLocal & "ICDAS2_1.bak", strLocal & "ICDAS2_1_Archive.bak", strRemote & "ICDAS2_1.bak", strRemote & "ICDAS2_1_Archive.bak"}
             Assert.Contains("PostgreSQL database dump", File.ReadAllText(strFile))
@@ -74,7 +74,7 @@ Public Class BackupAndReminderTests
         AddLog(intId, "Temperature", #12/2/2026 9:30:00 AM#, 5)
         Sql("UPDATE ApplicationSetup SET EmailSignature = 'Store manager'")
 
-        Call New Worker(0).SupervisorEmail()
+        Assert.True(ClosesItsConnections(Sub() Call New Worker(0).SupervisorEmail(), "BranchMaster_Populate"))
 
         Assert.Equal("sup@localhost", QueuedMail("EmailToAddress"))
         Assert.Equal("SuperVisor Email", QueuedMail("EmailSubject"))

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Windows.Forms
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -70,6 +71,9 @@ Public Class ServiceTests
             objService.Start()
             Assert.Equal(1, objService.m_ThreadList.Count)
             Assert.True(CType(objService.m_ThreadList(0), Thread).IsAlive)
+            ' The error log can't be reached either: the failure goes to the log file.
+            UpdateErrorLog("No database")
+            Assert.Contains("UPDATEERRORLOG", File.ReadAllText(Path.Combine(Application.StartupPath, "LogFile-" & Now.ToString("MMM-yyyy") & ".ini")))
         Finally
             objService.StopWorkers()
             strConnectionString = strConnectionStringUp
@@ -92,6 +96,11 @@ Public Class ServiceTests
         Assert.Equal("0", GetDATATableField("SELECT ServiceRestart FROM ApplicationSetup", "ServiceRestart", ""))
         Dim dtmRestart As DateTime = CDate(GetDATATableField("SELECT ServerServiceStartTime FROM ApplicationSetup", "ServerServiceStartTime", ""))
         Assert.InRange(dtmRestart, Now.AddSeconds(-20), Now)
+    End Sub
+
+    <Fact>
+    Public Sub CalDecimalValueReadsARegistersTwoBytesAsASigned16BitValue()
+        Assert.Equal(-32768L, New Worker(0).CalDecimalValue(&H80, 0))
     End Sub
 
     <Fact>
