@@ -41,7 +41,7 @@ Public Class ServiceStart
         objService.Start()
         Thread.Sleep(7000)
         Dim snapshot As New Dictionary(Of String, Object)
-        snapshot("OpenStartConnections") = Sql("SELECT count(*) FROM pg_stat_activity WHERE state = 'idle' AND query ~* 'EquipmentMasterParameter_ListData'")
+        snapshot("OpenStartConnections") = IdleConnections("EquipmentMasterParameter_ListData")
         GC.KeepAlive(objService)
         For Each objField As FieldInfo In Fields
             Dim value As Object = objField.GetValue(Nothing)
@@ -171,7 +171,8 @@ Public Class LocalServiceTests
         Assert.Equal(strSoftKey, Security.FingerPrint.Value())
 
         intDongelCheck = 1
-        ' Until the refusal is written, not only set: the worker is stopped once the condition holds.
+        ' Waits until the refusal is written, not only set: RunUntil stops the worker once the
+        ' condition holds.
         Dim strDongle As String = Path.Combine(Application.StartupPath, "QUALEMEX.ini")
         Dim lngLength As Long = New FileInfo(strDongle).Length
         Assert.True(RunUntil(AddressOf New clsThread(4).ActivationCheck, Function() intDongelCheck = 0 AndAlso New FileInfo(strDongle).Length > lngLength))

@@ -54,15 +54,21 @@ Friend Module TestDatabase
     End Sub
 
     ''' <summary>
+    ''' The number of idle connections whose last statement matches the pattern.
+    ''' </summary>
+    Friend Function IdleConnections(ByVal strPattern As String) As Long
+        Return Sql("SELECT count(*) FROM pg_stat_activity WHERE state = 'idle' AND query ~* @p1", strPattern)
+    End Function
+
+    ''' <summary>
     ''' Runs the action and returns whether, a second later, it has left no more idle connections
     ''' whose last statement matches the pattern than there were before.
     ''' </summary>
     Friend Function ClosesItsConnections(ByVal objAction As Action, ByVal strPattern As String) As Boolean
-        Const strIdle As String = "SELECT count(*) FROM pg_stat_activity WHERE state = 'idle' AND query ~* @p1"
-        Dim lngBefore As Long = Sql(strIdle, strPattern)
+        Dim lngBefore As Long = IdleConnections(strPattern)
         objAction()
         Thread.Sleep(1000)
-        Return Sql(strIdle, strPattern) <= lngBefore
+        Return IdleConnections(strPattern) <= lngBefore
     End Function
 
     ''' <summary>
