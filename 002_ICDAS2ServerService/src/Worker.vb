@@ -1,6 +1,6 @@
 Imports System.ServiceProcess
 Imports System.Configuration.Install
-Imports GSMCommunication
+Imports GsmComm.GsmCommunication
 Imports System.Threading
 Imports System.IO
 Imports System.Windows.Forms
