@@ -173,11 +173,11 @@ Public Class Service1
                 m_ThreadList(index) = objThreadComm
                 objThreadComm.Start()
 
-                UpdateServiceTableQuery(6, "EMAIL SYSTEM IS ENABLED")
+                UpdateServiceTableQuery(intEmailDisable, "EMAIL SYSTEM IS ENABLED")
             Else
                 'disable email system
-                UpdateServiceTableQuery(3, "")
-                UpdateServiceTableQuery(6, "EMAIL SYSTEM IS DISABLED")
+                UpdateServiceTableQuery(intAUTOEMAIL, "")
+                UpdateServiceTableQuery(intEmailDisable, "EMAIL SYSTEM IS DISABLED")
             End If
 
             'check SMS automatic ststus
@@ -202,10 +202,10 @@ Public Class Service1
                 m_ThreadList(index) = objThreadComm
                 objThreadComm.Start()
 
-                UpdateServiceTableQuery(7, "SMS SYSTEM IS ENABLED")
+                UpdateServiceTableQuery(intSMSDisable, "SMS SYSTEM IS ENABLED")
             Else
-                UpdateServiceTableQuery(4, "")
-                UpdateServiceTableQuery(7, "SMS SYSTEM IS DISABLED")
+                UpdateServiceTableQuery(intAUTOSMS, "")
+                UpdateServiceTableQuery(intSMSDisable, "SMS SYSTEM IS DISABLED")
             End If
         Catch ex As Exception
             ' When the connection check fails, nothing has been added yet, so the slot just added

@@ -93,10 +93,9 @@ Public Class Worker
                 ' MMM writes the current culture's abbreviated month name, so SQL Server has to
                 ' accept that text as a date.
                 UpdateTableQuery("UPDATE ApplicationSetup SET CommunicationStatus=1,ApplicationStatus = '" & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & "'")
-                ' Service status rows as used in this class: 1 heartbeat, 2 backup, 3 e-mail, 4
-                ' SMS, 5 SMS polling. Row 3 is written by both AutoEmailGenerate and
-                ' AutoEmailSend, so it shows whichever wrote last.
-                UpdateServiceTableQuery(1, "SERVICE LAST POLL AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                ' The intAUTOEMAIL row is written by both AutoEmailGenerate and AutoEmailSend, so
+                ' it shows whichever wrote last.
+                UpdateServiceTableQuery(intSERVICESTATUS, "SERVICE LAST POLL AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
                 ' The backup check runs inline on the heartbeat thread, so the status update above
                 ' stops refreshing while a backup is in progress.
                 AutoDatabaseBackUp()
@@ -493,7 +492,7 @@ Public Class Worker
             m_thMain = Thread.CurrentThread
             Try
                 UpdateTableQuery("Exec EmailLog_Manage")
-                UpdateServiceTableQuery(3, "EMAIL GENERATED SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                UpdateServiceTableQuery(intAUTOEMAIL, "EMAIL GENERATED SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
             Catch ex As Exception
 
             End Try
@@ -509,7 +508,7 @@ Public Class Worker
             m_thMain = Thread.CurrentThread
             Try
                 UpdateTableQuery("Exec SMSLog_Manage")
-                UpdateServiceTableQuery(4, "SMS GENERATED SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                UpdateServiceTableQuery(intAUTOSMS, "SMS GENERATED SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
             Catch ex As Exception
 
             End Try
@@ -525,7 +524,7 @@ Public Class Worker
                 ' this pass goes out on the next pass, about a second later.
                 SendTestEmail()
                 AutoGenerateTestEmail()
-                UpdateServiceTableQuery(3, "EMAIL SENT SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                UpdateServiceTableQuery(intAUTOEMAIL, "EMAIL SENT SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
             Catch ex As Exception
 
             End Try
@@ -597,7 +596,7 @@ Public Class Worker
                     SendSMS()
                     AutoGenerateTestsms()
                 End If
-                UpdateServiceTableQuery(5, "SMS SENDING POLLED SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                UpdateServiceTableQuery(intSMSSend, "SMS SENDING POLLED SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
             Catch ex As Exception
 
             End Try
@@ -716,14 +715,14 @@ Public Class Worker
                             Try
                                 objclsOptSMS.sendMsg(port, MyDataTabel.Rows(i)("MobileNo").ToString, MessageBody, 3000)
                                 UpdateTableQuery("Update SMSLog Set SMSStatus=1,SMSMessage='" & ReplaceStr(MessageBody) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                                Call UpdateServiceTableQuery(4, "SMS SENT SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                                Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENT SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
                             Catch ex As Exception
                                 UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "',SMSErrorDesc = '" & ReplaceStr(ex.Message) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                                Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
+                                Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
                             End Try
                         Catch ex As Exception
                             UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "',SMSErrorDesc = '" & ReplaceStr(ex.Message) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                            Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
+                            Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
                             WriteLogFile("SendSMS " & ex.Message)
                         End Try
                         ' Each queued row adds 5 seconds whether it succeeded or not, so 12 rows
@@ -734,7 +733,7 @@ Public Class Worker
                     ' This runs before the loop, so i is still 0 and only the first queued row
                     ' gets status 2. The other rows remain for the next poll.
                     UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                    Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " COM PORT ERROR")
+                    Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " COM PORT ERROR")
                 End If
                 objclsSMS.ClosePort(port)
             End If
@@ -743,7 +742,7 @@ Public Class Worker
             MyDataTabel.Dispose()
         Catch ex As Exception
             UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "',SMSErrorDesc = '" & ReplaceStr(ex.Message) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-            Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
+            Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
             WriteLogFile("SendSMS " & ex.Message)
         Finally
             conn.Close()
@@ -804,14 +803,14 @@ Public Class Worker
                             objPort.comm.SendMessage(pdu)
 
                             UpdateTableQuery("Update SMSLog Set SMSStatus=1,SMSMessage='" & ReplaceStr(MessageBody) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                            Call UpdateServiceTableQuery(4, "SMS SENT SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                            Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENT SUCCESSFULLY AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
                         Catch ex As Exception
                             UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "',SMSErrorDesc = '" & ReplaceStr(ex.Message) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                            Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
+                            Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
                         End Try
                     Catch ex As Exception
                         UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "',SMSErrorDesc = '" & ReplaceStr(ex.Message) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-                        Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
+                        Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
                         WriteLogFile("SendSMS " & ex.Message)
                     End Try
                     Thread.Sleep(5000)
@@ -823,7 +822,7 @@ Public Class Worker
             MyDataTabel.Dispose()
         Catch ex As Exception
             UpdateTableQuery("Update SMSLog Set SMSStatus=2,SMSMessage='" & ReplaceStr(MessageBody) & "',SMSErrorDesc = '" & ReplaceStr(ex.Message) & "' Where SMSLogId=" & MyDataTabel.Rows(i)("SMSLogId").ToString)
-            Call UpdateServiceTableQuery(4, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
+            Call UpdateServiceTableQuery(intAUTOSMS, "SMS SENDING FAILED AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss") & " " & ReplaceStr(ex.Message))
             WriteLogFile("SendSMS " & ex.Message)
         Finally
             conn.Close()
@@ -1051,7 +1050,7 @@ Public Class Worker
 
                     ' Logged only after both local backups finish. If either throws, control jumps
                     ' to the LOCAL AUTO BACKUP FAILED handler, and both the remote copy and the
-                    ' service status 2 update are skipped.
+                    ' intAUTOBACKUP status update are skipped.
                     UpdateTableQuery("Execute UserAuditTrail_Manage '1001','LOCAL AUTO BACKUP SUCCESSFUL'")
                     Try
                         If BackupRemotePath <> String.Empty Then
@@ -1088,9 +1087,9 @@ Public Class Worker
                     Catch ex As Exception
                         UpdateTableQuery("Execute UserAuditTrail_Manage '1001','REMOTE AUTO BACKUP FAILED'")
                     End Try
-                    ' Service status row 2 is refreshed even when the remote backup failed,
+                    ' The intAUTOBACKUP status row is refreshed even when the remote backup failed,
                     ' because that failure is caught separately just above.
-                    UpdateServiceTableQuery(2, "LAST TAKEN AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
+                    UpdateServiceTableQuery(intAUTOBACKUP, "LAST TAKEN AT " & DateTime.Now.ToString("yyyy-MMM-dd HH:mm:ss"))
                 Catch ex As Exception
                     UpdateTableQuery("Execute UserAuditTrail_Manage '1001','LOCAL AUTO BACKUP FAILED'")
                 End Try
