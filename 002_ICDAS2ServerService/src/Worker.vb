@@ -184,7 +184,7 @@ Public Class Worker
                 Try
                     ' Each log time opens a one-hour window that ends one second early. For
                     ' example, 10:00:00 gives 10:00:00 to 10:59:59.
-                    UpdateTableQuery("Exec EquipmentMasterMovingMKT_Manage '" & Convert.ToDateTime(MyChildReader("LogDateTime").ToString).ToString("yyyy-MMM-dd HH:mm:ss") & "','" & (Convert.ToDateTime(MyChildReader("LogDateTime")).AddMinutes(60)).AddSeconds(-1).ToString("yyyy-MMM-dd HH:mm:ss") & "'," & Id & "")
+                    UpdateTableQuery("Exec EquipmentMasterMovingMKT_Manage '" & Convert.ToDateTime(MyChildReader("LogDateTime")).ToString("yyyy-MMM-dd HH:mm:ss") & "','" & (Convert.ToDateTime(MyChildReader("LogDateTime")).AddMinutes(60)).AddSeconds(-1).ToString("yyyy-MMM-dd HH:mm:ss") & "'," & Id & "")
                 Catch ex As Exception
 
                 End Try
@@ -959,7 +959,6 @@ Public Class Worker
                         ' Test and queued-through-procedure mails are sent as stored, with no HTML
                         ' wrapper. The status update does not rewrite the message.
                         mailMesg.Body = vbCrLf & vbCrLf
-                        strEmailBody = ""
                         strEmailBody = MyChildReader("EmailMessage").ToString
                         mailMesg.IsBodyHtml = True
                         mailMesg.Body = mailMesg.Body & strEmailBody
@@ -1093,9 +1092,8 @@ Public Class Worker
                 Catch ex As Exception
                     UpdateTableQuery("Execute UserAuditTrail_Manage '1001','LOCAL AUTO BACKUP FAILED'")
                 End Try
-                ' Shrink runs whether or not the backups succeeded. It uses the fixed name passed
-                ' here, not strDBName.
-                ShrinkDataBase("ICDAS2_1")
+                ' Shrink runs whether or not the backups succeeded.
+                ShrinkDataBase(strDBName)
                 Try
                     ' The schedule update and SyncRTC share one Try, so an exception in the update
                     ' skips the sync for this cycle.
@@ -1129,11 +1127,11 @@ Public Class Worker
             ' Switching to SIMPLE lets the log be truncated so the file can shrink. Passing
             ' through SIMPLE breaks the transaction-log backup chain, and log backups cannot
             ' continue until a later full or differential backup.
-            ls_shrink += " ALTER DATABASE " + dbName.ToString() + " SET RECOVERY SIMPLE "
+            ls_shrink += " ALTER DATABASE " + dbName + " SET RECOVERY SIMPLE "
             ' File id 2 is the first log file in SQL Server's default layout. The target size is 1
             ' MB.
             ls_shrink += " DBCC SHRINKFILE(2,1) "
-            ls_shrink += " ALTER DATABASE " + dbName.ToString() + " SET RECOVERY FULL "
+            ls_shrink += " ALTER DATABASE " + dbName + " SET RECOVERY FULL "
             sqlCommand = New OleDb.OleDbCommand(ls_shrink, connTemp)
             sqlCommand.CommandType = CommandType.Text
             sqlCommand.ExecuteNonQuery()
@@ -1196,7 +1194,7 @@ Public Class Worker
                     Dim CurrentDate, currentDate_temp As DateTime
                     ' Formatting Now to text and converting it back drops fractions of a second.
                     ' The conversion parses the abbreviated month name with the current culture.
-                    CurrentDate = Convert.ToDateTime(Now).ToString("yyyy-MMM-dd HH:mm:ss")
+                    CurrentDate = Now.ToString("yyyy-MMM-dd HH:mm:ss")
                     currentDate_temp = Convert.ToDateTime(myChildReader("ArchiveEmailReminderDate")).ToString("yyyy-MMM-dd HH:mm:ss")
                     ' DateDiff is reminder date minus now, in days, so positive means the reminder
                     ' lies ahead. Mails go out at 28, 21, 14 and 7 days before and at 7, 14, 21
@@ -1390,7 +1388,7 @@ Public Class Worker
         ' Two zeroes are for "Modbus" protocol (always zero)
 
         ' Packet length in bytes (always 6)
-        header(5) = CByte(6)
+        header(5) = 6
 
         ' Dummy slave ID (always 1)
         header(6) = 1 ' Would normally use 1 if directly addressing a Modbus unit.

@@ -133,12 +133,10 @@ Module modDeclaration
         Try
             System.Threading.Thread.Sleep(100)
             Dim myCommand As OleDb.OleDbCommand
-            Dim strQuery As String
-            strQuery = strTempQuery
             conn = New OleDb.OleDbConnection(strConnectionString)
             conn.Open()
             System.Threading.Thread.Sleep(100)
-            myCommand = New OleDb.OleDbCommand(strQuery, conn)
+            myCommand = New OleDb.OleDbCommand(strTempQuery, conn)
             myCommand.CommandType = CommandType.Text
             myCommand.ExecuteNonQuery()
             myCommand.Dispose()
