@@ -341,7 +341,7 @@ Public Class Service1
             ' Any exception anywhere in the Try block lands here, including a failure after some
             ' workers have already started. Those workers keep running. The cause goes to the
             ' error log file, and a single CheckDatabaseConnection worker with id 0 is started.
-            WriteLogFile("OnStart ERROR MESSAGE " & ex.Message.ToString, 2, "")
+            WriteLogFile("OnStart ERROR MESSAGE " & ex.Message, 2, "")
             m_ThreadList.Add(Nothing)
             clsThreadObject = New clsThread(0)
             thrThreadObject = New Threading.Thread(AddressOf clsThreadObject.CheckDatabaseConnection)

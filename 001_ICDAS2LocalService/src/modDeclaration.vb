@@ -231,19 +231,16 @@ Module modDeclaration
             ' Together with the second sleep, each call waits at least 200 ms before executing.
             Thread.Sleep(100)
 
-            Dim strTempQueryShared As String
-            strTempQueryShared = strTempQuery
-
             connTemp1 = New OleDbConnection(strConnectionString)
             connTemp1.Open()
             Thread.Sleep(100)
-            myTempCommand = New OleDbCommand(strTempQueryShared, connTemp1)
+            myTempCommand = New OleDbCommand(strTempQuery, connTemp1)
             myTempCommand.CommandType = CommandType.Text
             myTempCommand.ExecuteNonQuery()
             myTempCommand.Dispose()
 
         Catch ex As Exception
-            WriteLogFile(ex.Message.ToString, 2, "")
+            WriteLogFile(ex.Message, 2, "")
         Finally
             connTemp1.Close()
         End Try
@@ -256,11 +253,9 @@ Module modDeclaration
     ''' or rolling back is left to the caller.
     ''' </summary>
     Public Function UpdateTransactionQuery(ByVal intThreadIndex As Integer, ByVal strTempQuery As String) As Boolean
-        Dim strTempQueryShared As String
         Dim myTempCommand As OleDbCommand
         Try
-            strTempQueryShared = strTempQuery
-            myTempCommand = New OleDbCommand(strTempQueryShared, connEquipment(intThreadIndex))
+            myTempCommand = New OleDbCommand(strTempQuery, connEquipment(intThreadIndex))
             myTempCommand.Transaction = connEquipmentTrans(intThreadIndex)
             myTempCommand.CommandType = CommandType.Text
             ' A timeout of 0 waits without limit for the statement to finish.
@@ -270,7 +265,7 @@ Module modDeclaration
             Return True
         Catch ex As Exception
             ' Failures are written to the log file and reported only through the return value.
-            WriteLogFile(ex.Message.ToString, 2, "")
+            WriteLogFile(ex.Message, 2, "")
             Return False
         End Try
     End Function

@@ -100,7 +100,6 @@ Module modProjectRelatedFunction
     Public Function GetAlarmDesc(ByVal intAlarmCode As Integer)
 
         Dim strAlarmDesc As Object = ""
-        Dim binNum As Double = 0
 
         Return strAlarmDesc
 
@@ -156,7 +155,6 @@ Module modProjectRelatedFunction
 
         Dim intNum As Long
         Dim strBin As String
-        Dim strTemp As String
 
         intNum = DecimalNum
         strBin = Trim$(Str$(intNum Mod 2))
@@ -181,7 +179,6 @@ Module modProjectRelatedFunction
         Try
 
             Dim intCheckSum As Integer = 0
-            Dim strTemp As String = String.Empty
             Dim length As Integer = command.Length
             Dim retByte As String()
             retByte = New String(length - 1) {}
@@ -192,9 +189,9 @@ Module modProjectRelatedFunction
                 retByte(i) = String.Format("{0:X}", byteArr(i))
                 If (i >= 1) Then
                     If (i = 1) Then
-                        intCheckSum = Convert.ToInt32(retByte(0).ToString(), 16) Xor Convert.ToInt32(retByte(i).ToString(), 16)
+                        intCheckSum = Convert.ToInt32(retByte(0), 16) Xor Convert.ToInt32(retByte(i), 16)
                     Else
-                        intCheckSum = intCheckSum Xor Convert.ToInt32(retByte(i).ToString(), 16)
+                        intCheckSum = intCheckSum Xor Convert.ToInt32(retByte(i), 16)
                     End If
                 End If
             Next i
