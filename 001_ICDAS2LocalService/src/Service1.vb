@@ -311,7 +311,7 @@ Public Class Service1
             thrThreadObject.IsBackground = True
             thrThreadObject.Name = intCount1
             thrThreadObject.Start()
-            thrRealTimeThreadArray = thrThreadObject
+            thrRealTimeThread = thrThreadObject
 
             intServiceRestartReal = 1
 

@@ -107,7 +107,7 @@ Module modDeclaration
 
     Public blnDbConnection As Boolean
     Public thrDataLogThreadArray() As Thread
-    Public thrRealTimeThreadArray As Thread
+    Public thrRealTimeThread As Thread
 
     Public strSMSCommunicationPort As String = ""
     Public strSMSParity As String = ""
@@ -225,16 +225,16 @@ Module modDeclaration
     ''' </summary>
     Public Sub UpdateTableQuery(ByVal strTempQuery As String)
 
-        Dim connTemp1 As OleDbConnection
+        Dim connTemp As OleDbConnection
         Try
             Dim myTempCommand As OleDbCommand
             ' Together with the second sleep, each call waits at least 200 ms before executing.
             Thread.Sleep(100)
 
-            connTemp1 = New OleDbConnection(strConnectionString)
-            connTemp1.Open()
+            connTemp = New OleDbConnection(strConnectionString)
+            connTemp.Open()
             Thread.Sleep(100)
-            myTempCommand = New OleDbCommand(strTempQuery, connTemp1)
+            myTempCommand = New OleDbCommand(strTempQuery, connTemp)
             myTempCommand.CommandType = CommandType.Text
             myTempCommand.ExecuteNonQuery()
             myTempCommand.Dispose()
@@ -242,7 +242,7 @@ Module modDeclaration
         Catch ex As Exception
             WriteLogFile(ex.Message, 2, "")
         Finally
-            connTemp1.Close()
+            connTemp.Close()
         End Try
 
     End Sub

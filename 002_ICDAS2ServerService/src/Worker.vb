@@ -123,7 +123,7 @@ Public Class Worker
         Try
             Dim j As Integer = 0
             Dim LastExecutionDateTime As DateTime
-            Dim blnMovingMKTEnable As Integer
+            Dim intDiffMin As Integer
             Dim myReader, myTempReader As OleDb.OleDbDataReader
             Dim MyTempDataTabel As DataTable
             connTemp = New OleDb.OleDbConnection(strConnectionString)
@@ -135,11 +135,11 @@ Public Class Worker
             ' Only the value 1 from ApplicationSetup_MovingMKTTime runs the calculation. An
             ' exception while reading skips the schedule update, so the next 10-second poll tries
             ' again.
-            blnMovingMKTEnable = myReader("MovingMKTDiff")
+            intDiffMin = myReader("MovingMKTDiff")
             LastExecutionDateTime = myReader("MovingMKTTime")
             myReader.Close()
             myCommand.Dispose()
-            If blnMovingMKTEnable = 1 Then
+            If intDiffMin = 1 Then
                 Try
                     Dim myCommand_Equipment As Object = New OleDb.OleDbCommand("Execute EquipmentMaster_Populate 0", connTemp)
                     myCommand_Equipment.CommandType = CommandType.Text
@@ -403,7 +403,7 @@ Public Class Worker
             MyTempDataTabel = GetDATATable("Execute EquipmentMaster_Populate 0," & BId & "")
             strAHHTML = ""
             strTTHTML = ""
-            Dim Id As Long
+            Dim k As Long
             For i = 0 To MyTempDataTabel.Rows.Count - 1
                 MyTempDataTabel_EquipmentMasterAlarmAuditTrail = GetDATATable("Execute EquipmentMasterAlarmAuditTrail_ListData 0,'" & MyTempDataTabel.Rows(i)("EquipmentMasterId").ToString & "','3'")
                 If Not IsDBNull(MyTempDataTabel_EquipmentMasterAlarmAuditTrail) Then
@@ -426,10 +426,10 @@ Public Class Worker
                 MyTempDataTabel_LogDate = GetDATATable("Execute EquipmentMasterLog_LogDateTime_Populate '" & MyTempDataTabel.Rows(i)("EquipmentMasterId").ToString & "','0'")
                 If Not IsDBNull(MyTempDataTabel_LogDate) Then
                     ' Each pending-review row repeats the equipment name.
-                    For Id = 0 To MyTempDataTabel_LogDate.Rows.Count - 1
+                    For k = 0 To MyTempDataTabel_LogDate.Rows.Count - 1
                         strTTHTML &= "<TR>"
                         strTTHTML &= "<TD width='50%'><B>" & MyTempDataTabel.Rows(i)("EquipmentName").ToString & "</B></TD>"
-                        strTTHTML &= "<TD width='50%'>" & "Pending From :" & Convert.ToDateTime(MyTempDataTabel_LogDate.Rows(Id)("MINLogDateTime")).ToString("dd/MM/yyyy HH:mm") & "</TD>"
+                        strTTHTML &= "<TD width='50%'>" & "Pending From :" & Convert.ToDateTime(MyTempDataTabel_LogDate.Rows(k)("MINLogDateTime")).ToString("dd/MM/yyyy HH:mm") & "</TD>"
                         strTTHTML &= "</tr>"
                     Next
                 End If
@@ -1191,30 +1191,30 @@ Public Class Worker
             myChildReader = myCommand.ExecuteReader
             While myChildReader.Read
                 Try
-                    Dim CurrentDate, currentDate_temp As DateTime
+                    Dim CurrentDate, ReminderDate As DateTime
                     ' Formatting Now to text and converting it back drops fractions of a second.
                     ' The conversion parses the abbreviated month name with the current culture.
                     CurrentDate = Now.ToString("yyyy-MMM-dd HH:mm:ss")
-                    currentDate_temp = Convert.ToDateTime(myChildReader("ArchiveEmailReminderDate")).ToString("yyyy-MMM-dd HH:mm:ss")
+                    ReminderDate = Convert.ToDateTime(myChildReader("ArchiveEmailReminderDate")).ToString("yyyy-MMM-dd HH:mm:ss")
                     ' DateDiff is reminder date minus now, in days, so positive means the reminder
                     ' lies ahead. Mails go out at 28, 21, 14 and 7 days before and at 7, 14, 21
                     ' and 28 days after. Nothing is sent on the reminder day itself or on any
                     ' other offset.
-                    If DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = 28 Then
+                    If DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = 28 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = 21 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = 21 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = 14 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = 14 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = 7 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = 7 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = -7 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = -7 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = -14 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = -14 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = -21 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = -21 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
-                    ElseIf DateDiff(DateInterval.Day, CurrentDate, currentDate_temp) = -28 Then
+                    ElseIf DateDiff(DateInterval.Day, CurrentDate, ReminderDate) = -28 Then
                         ManageAutoArchiveEmail(myChildReader("BranchId").ToString, "")
                         ' The reminder date moves forward one year only when the difference is
                         ' exactly -28. This method runs only inside a due backup cycle, so the
@@ -1415,10 +1415,10 @@ Public Class Worker
 
     Public Function CalDecimalValue(ByVal intFirstValue As Integer, ByVal intSecondValue As Integer) As Long
         ' Joins the two values as a four-digit hex string and reads it back as 16 bits. For
-        ' example, 0x12 and 0x34 give "1234", which is 4660. MakeString1 only left-pads and never
+        ' example, 0x12 and 0x34 give "1234", which is 4660. MakeString only left-pads and never
         ' trims, so an argument above 255 yields more than two hex digits and shifts the other
         ' value.
-        CalDecimalValue = Convert.ToInt64((MakeString1(Hex(intFirstValue), 2) & MakeString1(Hex(intSecondValue), 2)), 16)
+        CalDecimalValue = Convert.ToInt64((MakeString(Hex(intFirstValue), 2) & MakeString(Hex(intSecondValue), 2)), 16)
         ' Values above 32767 are mapped to negative two's-complement numbers. For example, FFFE is
         ' 65534, and 65534 - 65536 gives -2, while 8000 gives -32768.
         If CalDecimalValue > 32767 Then
@@ -1431,7 +1431,7 @@ Public Class Worker
     ''' Left-pads a string with zeros to a minimum length. Used to build fixed-width hex pairs for
     ''' CalDecimalValue.
     ''' </summary>
-    Function MakeString1(ByVal strString As String, ByVal intStringlength As Integer)
+    Function MakeString(ByVal strString As String, ByVal intStringlength As Integer)
         ' Prepends "0" until the string reaches intStringlength. For example, Hex(10) = "A" with
         ' length 2 becomes "0A". A string already at or over the length is returned unchanged.
         For i As Integer = Len(strString) To intStringlength - 1
