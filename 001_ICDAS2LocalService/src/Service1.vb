@@ -260,9 +260,7 @@ Public Class Service1
                 MyChildDataSet = New DataSet
                 MyChildDataAdapter.Fill(MyChildDataSet)
                 MyChildDataTabel = MyChildDataSet.Tables(0)
-                ' The starting value is overwritten by the For loop, so channels always start at
-                ' index 1.
-                Dim intCount3 As Integer = intCount1
+                Dim intCount3 As Integer
                 intEquipmentChannelCount(intCount1) = 0
                 For intCount3 = 1 To MyChildDataTabel.Rows.Count
                     intEquipmentChannelId(intCount1, intCount3) = MyChildDataTabel.Rows(intCount3 - 1).Item("EquipmentMasterParameterId")
